@@ -1,0 +1,9 @@
+namespace NoDotNet
+{
+	public class NetSequentialFile
+	{
+        public NetSequentialFile()
+        {
+        }
+	}
+}
