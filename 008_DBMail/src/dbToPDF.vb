@@ -7,6 +7,7 @@ Imports System.Drawing.Drawing2D
 Public Class dbToPDF
 
     Public pdfMode As String = "hiqpdf"
+    Public HIQImageCompressionLevel = 0
     Public Sub ConvertToPDF(actionNode As XmlNode)
 
         Dim attPath = actionNode.SelectSingleNode("attPath").FirstChild.InnerText

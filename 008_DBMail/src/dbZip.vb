@@ -4,7 +4,7 @@ Imports System.IO
 
 Public Class dbZip
 
-    Public Function zipFile(ByVal filePath) As String
+    Public Function Zip(ByVal filePath) As String
         Dim outFile As String = ""
         Dim zFile As String = Path.GetDirectoryName(filePath) & "\" & Path.GetFileNameWithoutExtension(filePath) & ".zip"
         If (File.Exists(zFile)) Then

@@ -154,18 +154,18 @@ Public Class Functions
                             outstr = outstr & InVMArray(VMCount) & Chr(253)
                         End If
                     Next
+                    If outstr.EndsWith(Chr(253)) Then outstr = outstr.Remove(outstr.Length - 1)
                 End If
             Next
         Else
 
             Dim amcount As Integer = 0
             Dim vmcount As Integer = 0
-            Dim svcount As Integer = 0
             Dim InAMArray() As String = instr.Split(Chr(254))
             Dim InVMArray() As String
             Dim InSVMArray() As String
             For amcount = 0 To InAMArray.GetUpperBound(0)
-                If amcount <> amc - 2 Then
+                If amcount <> amc - 1 Then
                     If Len(outstr) > 0 Then
                         outstr = outstr & Chr(254) & InAMArray(amcount)
                     Else
@@ -174,17 +174,13 @@ Public Class Functions
                 Else
                     InVMArray = InAMArray(amcount).Split(Chr(253))
                     For vmcount = 0 To InVMArray.GetUpperBound(0)
-                        If vmcount <> vmc - 2 Then
-                            outstr = outstr & Chr(253) & InVMArray(vmcount)
-                        Else
-                            InSVMArray = InAMArray(amcount).Split(Chr(252))
-                            For svcount = 0 To InSVMArray.GetUpperBound(0)
-                                If svcount <> svc - 1 Then
-                                    outstr = outstr & Chr(252) & InVMArray(vmcount)
-                                End If
-                            Next
+                        If vmcount = vmc - 1 Then
+                            InSVMArray = InVMArray(vmcount).Split(Chr(252))
+                            InVMArray(vmcount) = String.Join(Chr(252), InSVMArray.Where(Function(sv, svcount) svcount <> svc - 1))
                         End If
                     Next
+                    If amcount > 0 Then outstr = outstr & Chr(254)
+                    outstr = outstr & String.Join(Chr(253), InVMArray)
                 End If
             Next
 

@@ -280,6 +280,11 @@ namespace NoDotNet
         {
             return new NetDataSet(this);
         }
+        public enum ClientCommandStatus
+        {
+            CommandInProgress,
+            CommandComplete
+        }
         public enum ErrorCodes
         {
             BadLoginName = 8011,
