@@ -947,12 +947,140 @@ namespace NoDotNet
             return dt.ToString(FormatString);
         }
 
+        /*
+         *  Iconv undoes Oconv: dates back to day numbers, times back to seconds since midnight and
+         *  decimals back to scaled integers. Several codes are undone last to first; text that
+         *  does not fit the code gives "".
+         */
         public static string Iconv(string value, string conversioncode)
         {
+            if (conversioncode == "")
+            {
+                return value;
+            }
+            string[] conversionArray = conversioncode.Split((Char)253);
+            for (int c = conversionArray.Length - 1; c >= 0; c--)
+            {
+                string conv = conversionArray[c].ToLower();
+                if (conv == "" || value == "")
+                {
+                    continue;
+                }
+                if (conv[0] == 'd')
+                {
+                    value = getIconvDate(value, conv);
+                }
+                else if (conv.StartsWith("mt"))
+                {
+                    value = getIconvTime(value);
+                }
+                else if (conv.StartsWith("md") || conv.StartsWith("ml") || conv.StartsWith("mr"))
+                {
+                    value = getIconvDecimal(value, conv);
+                }
+            }
+            return value;
+        }
 
-            string returnvalue = "";
+        private static string getIconvDate(string value, string convCode)
+        {
+            // Day, month and year stand in the order the code's letters give, else as Oconv writes
+            // them by default: day, month, year.
+            string order = "";
+            foreach (char ch in convCode.Substring(1))
+            {
+                if ((ch == 'y' || ch == 'm' || ch == 'd') && order.IndexOf(ch) == -1)
+                {
+                    order += ch;
+                }
+            }
+            if (order.Length != 3)
+            {
+                order = "dmy";
+            }
+            string[] parts = System.Text.RegularExpressions.Regex.Split(value.Trim(), "[^0-9A-Za-z]+");
+            if (parts.Length != 3)
+            {
+                return "";
+            }
+            int day = 0, month = 0, year = 0;
+            for (int i = 0; i < 3; i++)
+            {
+                string part = parts[i];
+                int number;
+                bool isNumber = int.TryParse(part, out number);
+                switch (order[i])
+                {
+                    case 'd':
+                        day = number;
+                        break;
+                    case 'm':
+                        month = isNumber ? number : Array.FindIndex(DateTimeFormatInfo.CurrentInfo.AbbreviatedMonthNames,
+                            n => n != "" && part.StartsWith(n, StringComparison.OrdinalIgnoreCase)) + 1;
+                        break;
+                    case 'y':
+                        // Two-digit years run from 1930 to 2029.
+                        year = part.Length > 2 ? number : (number < 30 ? 2000 + number : 1900 + number);
+                        break;
+                }
+            }
+            try
+            {
+                return (new DateTime(year, month, day) - new DateTime(1967, 12, 31)).Days.ToString();
+            }
+            catch
+            {
+                return "";
+            }
+        }
 
-            return returnvalue;
+        private static string getIconvTime(string value)
+        {
+            var numbers = System.Text.RegularExpressions.Regex.Matches(value, "[0-9]+");
+            if (numbers.Count < 2)
+            {
+                return "";
+            }
+            int hours = Convert.ToInt32(numbers[0].Value);
+            string upper = value.ToUpper();
+            if (upper.Contains("PM") && hours < 12)
+            {
+                hours += 12;
+            }
+            else if (upper.Contains("AM") && hours == 12)
+            {
+                hours = 0;
+            }
+            int seconds = hours * 3600 + Convert.ToInt32(numbers[1].Value) * 60;
+            if (numbers.Count > 2)
+            {
+                seconds += Convert.ToInt32(numbers[2].Value);
+            }
+            return seconds.ToString();
+        }
+
+        private static string getIconvDecimal(string value, string convCode)
+        {
+            // The scale is the code's second digit, else its first, as in Oconv.
+            int scale = 0;
+            if (convCode.Length > 2 && Char.IsDigit(convCode[2]))
+            {
+                scale = convCode[2] - '0';
+                if (convCode.Length > 3 && Char.IsDigit(convCode[3]))
+                {
+                    scale = convCode[3] - '0';
+                }
+            }
+            string lower = value.ToLower();
+            bool negative = lower.Contains("-") || lower.Contains("<") || lower.Contains("cr") || lower.Contains("db");
+            string digits = System.Text.RegularExpressions.Regex.Replace(lower, "[^0-9.]", "");
+            Decimal lValue;
+            if (!Decimal.TryParse(digits, NumberStyles.AllowDecimalPoint, CultureInfo.InvariantCulture, out lValue))
+            {
+                return "";
+            }
+            lValue = Math.Round(lValue * Convert.ToDecimal(Math.Pow(10, scale)), MidpointRounding.AwayFromZero);
+            return (negative ? -lValue : lValue).ToString("0", CultureInfo.InvariantCulture);
         }
 
     }

@@ -46,7 +46,7 @@ namespace NoDotNet
         public void Open()
         {
             string[] message = new string[3]; message[0] = FileName; message[1] = NetFileLockStrategy.ToString(); message[2] = NetFileReleaseStrategy.ToString();
-            string[] result = this.msg.SendMessage(NetSession.MessageType.OpenDictionary, message);
+            string[] result = this.msg.SendMessage(NetSession.MessageType.OpenFile, message);
             if (result[0] != "0")
             {
                 throw new Exception();
@@ -175,7 +175,7 @@ namespace NoDotNet
             message[3] = NetFileReleaseStrategy.ToString();
             message[4] = NetFileBlockingStrategy.ToString();
             message[5] = string.Join("|", fieldNames);
-            string[] result = this.msg.SendMessage(NetSession.MessageType.ReadNamedField, message);
+            string[] result = this.msg.SendMessage(NetSession.MessageType.ReadNamedFields, message);
             RecordString = "";
 
             if (result[0] == "0")
@@ -340,7 +340,7 @@ namespace NoDotNet
             string[] message = new string[2];
             message[0] = this.FileName;
             message[1] = recordId;
-            string[] result = this.msg.SendMessage(NetSession.MessageType.CloseFile, message);
+            string[] result = this.msg.SendMessage(NetSession.MessageType.IsRecordLocked, message);
             if (result[0] == "0")
             {
                 return false;

@@ -1,0 +1,11 @@
+' Stand-in for the MultiValue database server: one console program that loads data.xml (beside
+' it, or the path given as the first argument) and serves NoDotNet's protocol on 127.0.0.1:9003.
+
+Module Program
+    Sub Main(ByVal args As String())
+        Load(If(args.Length > 0, args(0), IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data.xml")))
+        NetBasicServer.Start(9003)
+        Console.WriteLine("MVServer: NetBasic on 127.0.0.1:9003")
+        Threading.Thread.Sleep(Threading.Timeout.Infinite)
+    End Sub
+End Module
