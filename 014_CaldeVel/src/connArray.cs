@@ -354,6 +354,8 @@ namespace CaldeVel {
     /// The connField object is obtained from the connItem object
     /// </remarks>
     public sealed class connField:ICloneable {
+        /// <summary>Positions of the item id and the record in an RM-delimited read reply.</summary>
+        public enum Position { ItemId = 1, Value = 2 }
         connFunctions fu = new connFunctions();
         string Nombre="";
         string Tipo="";

@@ -584,7 +584,6 @@ namespace CaldeVel
             v_Tables = null;
             v_TablesInstances = null;
             System.GC.Collect();
-            System.GC.WaitForFullGCComplete();
         }
         private bool realclose() {
             if (!conectado)

@@ -9,6 +9,8 @@ namespace CaldeVel {
     /// This object is usually obtained from the connTable object, using the createItem() method
     ///</remarks>
     public sealed class connItem:ICloneable {
+        /// <summary>Positions of the handle and the indexes in the RM-delimited open reply.</summary>
+        public enum RECNO { Handle = 1, Indexes = 2 }
         /// <summary>
         /// Holds the raw row text received through setValue and Build; getValue rewrites it from
         /// changed fields before returning it.

@@ -728,7 +728,7 @@ namespace CaldeVel
 			int fieldsLength			= fields.Length;
 			int anadidos				= 0;
 			bool isDynamicArray			= this.baseDatos.getEnvironment().isD3();
-			int serverVersion			= this.baseDatos.getEnvironment().getServerVersion();
+			int serverVersion			= this.funciones.toInteger(this.baseDatos.getEnvironment().getServerVersion());
 
 			// Split in records, and for each one create Record with Columns
 			for (k = registrosSalto.Length, i=0; i < k; i++)

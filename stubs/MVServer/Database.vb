@@ -13,12 +13,24 @@ Public Class MVFile
     End Sub
 End Class
 
-''' <summary>One client connection: who logged on, its numbered select lists and a pending prompt.</summary>
+''' <summary>One client connection: who logged on, its select lists, open files, result sets, a pending prompt and a transaction's undo log.</summary>
 Public Class Session
+    Private Shared count As Integer
+    Public ReadOnly Number As Integer = Threading.Interlocked.Increment(count)
     Public Account As String = ""
     Public User As String = ""
     Public ReadOnly Lists As New Dictionary(Of Integer, Queue(Of String))
     Public Prompt As Func(Of String, String)
+    Public ReadOnly OpenFiles As New Dictionary(Of String, MVFile)
+    Public ReadOnly ResultSets As New Dictionary(Of String, ResultSet)
+    Public Undo As List(Of Action)
+    Public TransactionLevel As Integer
+End Class
+
+''' <summary>The rows a select computed, and where the next continued fetch starts.</summary>
+Public Class ResultSet
+    Public ReadOnly Rows As New List(Of String)
+    Public Cursor As Integer
 End Class
 
 Public Module Database
@@ -57,11 +69,12 @@ Public Module Database
         Return file
     End Function
 
-    ''' <summary>Checks user, password and account; gives "" or the reason for refusing.</summary>
+    ''' <summary>Checks account, user and password; gives "", or why not: "080" no such account, "086" no such user, "087" wrong password.</summary>
     Public Function Logon(ByVal s As Session, ByVal user As String, ByVal password As String, ByVal account As String) As String
         Dim known = accounts.Where(Function(a) a(0).Equals(account, StringComparison.OrdinalIgnoreCase)).ToList()
-        If known.Count = 0 Then Return "Invalid Account Setup: " & account
-        If Not known.Any(Function(a) a(1) = user AndAlso a(2) = password) Then Return "Invalid user name or password"
+        If known.Count = 0 Then Return "080"
+        If Not known.Any(Function(a) a(1) = user) Then Return "086"
+        If Not known.Any(Function(a) a(1) = user AndAlso a(2) = password) Then Return "087"
         s.Account = account
         s.User = user
         Return ""
@@ -70,7 +83,7 @@ Public Module Database
     ''' <summary>The file of that name; "DICT.NAME" is NAME's dictionary. Nothing when there is none.</summary>
     Public Function GetFile(ByVal name As String) As MVFile
         Dim file As MVFile = Nothing
-        If name.StartsWith("DICT.", StringComparison.OrdinalIgnoreCase) Then
+        If name.StartsWith("DICT.", StringComparison.OrdinalIgnoreCase) OrElse name.StartsWith("DICT ", StringComparison.OrdinalIgnoreCase) Then
             If files.TryGetValue(name.Substring(5), file) Then Return file.Dict
             Return Nothing
         End If
@@ -139,6 +152,18 @@ Public Module Database
         Next
         Return result.ToString()
     End Function
+
+    ''' <summary>Writes a record (Nothing deletes it), keeping what it replaces in the session's undo log while a transaction is open.</summary>
+    Public Sub Store(ByVal s As Session, ByVal file As MVFile, ByVal id As String, ByVal record As String)
+        If s.Undo IsNot Nothing Then
+            Dim old As String = Nothing
+            Dim existed = file.Records.TryGetValue(id, old)
+            s.Undo.Add(Sub()
+                           If existed Then file.Records(id) = old Else file.Records.Remove(id)
+                       End Sub)
+        End If
+        If record Is Nothing Then file.Records.Remove(id) Else file.Records(id) = record
+    End Sub
 
     Public Function ActiveList(ByVal s As Session, ByVal listNo As Integer) As Queue(Of String)
         Dim list As Queue(Of String) = Nothing

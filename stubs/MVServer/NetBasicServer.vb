@@ -129,7 +129,8 @@ Public Module NetBasicServer
         Dim type = CType(CInt(request(0)), MessageType)
         If type = MessageType.Logon Then
             Dim refused = Logon(s, Arg(request, 1), Arg(request, 2), Arg(request, 3))
-            Return If(refused = "", {"0", ""}, {"1", refused})
+            If refused = "" Then Return {"0", ""}
+            Return {"1", If(refused = "080", "Invalid Account Setup: " & Arg(request, 3), "Invalid user name or password")}
         End If
         If s.Account = "" Then Return {"1", "Not logged on"}
 

@@ -1,11 +1,13 @@
 ' Stand-in for the MultiValue database server: one console program that loads data.xml (beside
-' it, or the path given as the first argument) and serves NoDotNet's protocol on 127.0.0.1:9003.
+' it, or the path given as the first argument) and serves NoDotNet's protocol on 127.0.0.1:9003 and
+' CaldeVel's on 127.0.0.1:3471.
 
 Module Program
     Sub Main(ByVal args As String())
         Load(If(args.Length > 0, args(0), IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data.xml")))
         NetBasicServer.Start(9003)
-        Console.WriteLine("MVServer: NetBasic on 127.0.0.1:9003")
+        CaldeVelServer.Start(3471)
+        Console.WriteLine("MVServer: NetBasic on 127.0.0.1:9003, CaldeVel on 127.0.0.1:3471")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
 End Module
