@@ -4,7 +4,6 @@
 ' "!!OK¡¡", "!!NOK¡¡", "!!REG¡¡" (a record follows) or "!!RBLK¡¡" (locked). As a database stand-in
 ' it grants no licence: its greeting reports the demo licence as expired.
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
 
@@ -14,18 +13,7 @@ Public Module CaldeVelServer
     Private Const OK As String = "!!OK¡¡", NOK As String = "!!NOK¡¡", REG As String = "!!REG¡¡", LOCKED As String = "!!RBLK¡¡"
 
     Public Sub Start(ByVal port As Integer)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim acceptor As New Thread(Sub()
-                                       Do
-                                           Dim client = listener.AcceptTcpClient()
-                                           Dim worker As New Thread(Sub() Serve(client))
-                                           worker.IsBackground = True
-                                           worker.Start()
-                                       Loop
-                                   End Sub)
-        acceptor.IsBackground = True
-        acceptor.Start()
+        Listen(port, AddressOf Serve)
     End Sub
 
     Private Sub Serve(ByVal client As TcpClient)

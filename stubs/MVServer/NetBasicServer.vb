@@ -3,7 +3,6 @@
 ' has the same framing, its first field a status. One reply per request. A reply to a prompt
 ' comes unframed, ended by a carriage return.
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
 
@@ -50,18 +49,7 @@ Public Module NetBasicServer
     Private Const CommandInProgress As String = "0", CommandComplete As String = "1"
 
     Public Sub Start(ByVal port As Integer)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim acceptor As New Thread(Sub()
-                                       Do
-                                           Dim client = listener.AcceptTcpClient()
-                                           Dim worker As New Thread(Sub() Serve(client))
-                                           worker.IsBackground = True
-                                           worker.Start()
-                                       Loop
-                                   End Sub)
-        acceptor.IsBackground = True
-        acceptor.Start()
+        Listen(port, AddressOf Serve)
     End Sub
 
     Private Sub Serve(ByVal client As TcpClient)

@@ -10,4 +10,20 @@ Module Program
         Console.WriteLine("MVServer: NetBasic on 127.0.0.1:9003, CaldeVel on 127.0.0.1:3471")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
+
+    ''' <summary>Accepts connections on 127.0.0.1:port, each served on its own thread.</summary>
+    Public Sub Listen(ByVal port As Integer, ByVal serve As Action(Of Net.Sockets.TcpClient))
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, port)
+        listener.Start()
+        Dim acceptor As New Threading.Thread(Sub()
+                                                 Do
+                                                     Dim client = listener.AcceptTcpClient()
+                                                     Dim worker As New Threading.Thread(Sub() serve(client))
+                                                     worker.IsBackground = True
+                                                     worker.Start()
+                                                 Loop
+                                             End Sub)
+        acceptor.IsBackground = True
+        acceptor.Start()
+    End Sub
 End Module
