@@ -1,0 +1,31 @@
+Imports System.Net
+
+''' <summary>
+''' A WebClient that gives each request a timeout and client certificates, and keeps the HTTP
+''' status code of the last response, also when the request ends in a WebException.
+''' </summary>
+Public Class WebClient2
+    Inherits WebClient
+
+    Public dbTimeoutMsec As Long = 100000
+    Public StatusCode As Integer = 0
+    Public ReadOnly ClientCertificates As New System.Security.Cryptography.X509Certificates.X509CertificateCollection
+
+    Protected Overrides Function GetWebRequest(ByVal address As Uri) As WebRequest
+        Dim request As WebRequest = MyBase.GetWebRequest(address)
+        request.Timeout = CInt(dbTimeoutMsec)
+        If TypeOf request Is HttpWebRequest Then CType(request, HttpWebRequest).ClientCertificates.AddRange(ClientCertificates)
+        Return request
+    End Function
+
+    Protected Overrides Function GetWebResponse(ByVal request As WebRequest) As WebResponse
+        Try
+            Dim response As WebResponse = MyBase.GetWebResponse(request)
+            If TypeOf response Is HttpWebResponse Then StatusCode = CType(response, HttpWebResponse).StatusCode
+            Return response
+        Catch ex As WebException
+            If TypeOf ex.Response Is HttpWebResponse Then StatusCode = CType(ex.Response, HttpWebResponse).StatusCode
+            Throw
+        End Try
+    End Function
+End Class
