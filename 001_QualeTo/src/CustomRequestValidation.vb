@@ -15,4 +15,8 @@ Public Class CustomRequestValidation : Inherits RequestValidator
 
         Return MyBase.IsValidRequestString(context, value, requestValidationSource, collectionKey, validationFailureIndex)
     End Function
+
+    Public Function InvokeIsValidRequestString(ByVal context As HttpContext, ByVal value As String, ByVal requestValidationSource As RequestValidationSource, ByVal collectionKey As String, ByRef validationFailureIndex As Integer) As Boolean
+        Return IsValidRequestString(context, value, requestValidationSource, collectionKey, validationFailureIndex)
+    End Function
 End Class

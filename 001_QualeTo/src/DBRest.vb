@@ -168,7 +168,7 @@ Public Class DBRest
 
             status = "WebClient Certificate include process starting"
             If Not IsNothing(clientcert) Then
-                Dim cert As Security.Cryptography.X509Certificates.X509Certificate = New System.Security.Cryptography.X509Certificates.X509Certificate(clientcert.ToString(), certpass.ToString())
+                Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate = New System.Security.Cryptography.X509Certificates.X509Certificate(clientcert.ToString(), certpass.ToString())
                 wctest.ClientCertificates.Add(cert)
             End If
 

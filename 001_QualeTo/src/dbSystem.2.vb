@@ -474,7 +474,7 @@ Partial Public Class dbSystem
         intext = RemovePass(intext)
 
         Try
-            If config("debugUser", False, "") <> "~notfound" Then
+            If config("debugUser", False, "~notfound") <> "~notfound" Then
                 If Len(config("debugUser", False, "")) > 0 Then                    'ie only debug this guy
                     If config("debugUser", False, "") <> "any" Then
                         If GetAppLogon() <> config("debugUser", False, "") Then
@@ -534,7 +534,7 @@ Partial Public Class dbSystem
         intext = RemovePass(intext)
 
         Try
-            If config("debugUser", False, "") <> "~notfound" Then
+            If config("debugUser", False, "~notfound") <> "~notfound" Then
                 If Len(config("debugUser", False, "")) > 0 Then                    'ie only debug this guy
                     If config("debugUser", False, "") <> "any" Then
                         If GetAppLogon() <> config("debugUser", False, "") Then

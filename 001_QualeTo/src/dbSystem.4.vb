@@ -32,7 +32,7 @@ Partial Public Class dbSystem
             Dim errorFound As Boolean
             Dim sDBResp As String = ""
 
-            Dim theConnection As dbConnection, theChan As dbChannel = Nothing
+            Dim theConnection As dbConnection, theChan As dbConnection = Nothing
             Dim cResponse As Long, iResponseTimeLimt As Integer
             Dim oDateTime As DateTime
             Dim timeString As String

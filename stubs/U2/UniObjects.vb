@@ -2,7 +2,13 @@
 ' A plain stand-in: the site only closes such sessions, and it opens none.
 Namespace IBMU2.UODOTNET
     Public Class UniSession
+        Implements IDisposable
+
         Public Property IsActive As Boolean
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            IsActive = False
+        End Sub
     End Class
 
     Public Class UniObjects

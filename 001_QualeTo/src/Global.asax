@@ -1,0 +1,1 @@
+<%@ Application Inherits="QualeTo.Global_asax" %>
