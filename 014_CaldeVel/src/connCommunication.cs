@@ -174,7 +174,10 @@ namespace CaldeVel
 			{
 				do
 				{
-					n = this.bufin.Read(entra, 0, 1024);
+					// Whole lines: under Mono, Read(char[], ...) waits for more data once a reply
+					// with multibyte characters leaves decoded characters over.
+					string line = this.bufin.ReadLine();
+					n = line == null ? 0 : line.Length + 1;
 					// An empty read is retried every 500 ms; the sixth retry throws
 					// SocketClosedByServer, about 3 seconds in all.
 					if (n == 0)
@@ -189,8 +192,8 @@ namespace CaldeVel
 						continue;
 					}
 					Bytes += n;
-					convString = new string(entra, 0, n);
-					_Rec.Append(entra, 0, n);
+					convString = line + this.LF;
+					_Rec.Append(convString);
 
 					if ((Cabecero)&&(convString.StartsWith(connInternalConstants.MSG_BASIC_DEBUGGER)))
 					{

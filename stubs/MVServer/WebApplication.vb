@@ -1,9 +1,16 @@
 ' Stand-in for the application behind the web back end (the BAWEBEXECNET subroutine): it
-' computes each reply from the request it is sent.
+' computes each reply from the request it is sent. The request is the back end's screenData
+' (security counters, baAction, the browser's event and fields); the reply is a screenData that
+' echoes the security node and carries a script (ajax): the entry point's first screen for
+' GETSESSION, else the event with its field values. A web service gets a <ws> reply. A reply
+' longer than BlockSize is handed out in blocks: first "name|count", then GETBLOCK|name|i.
 
 Public Module WebApplication
+    Public Const BlockSize As Integer = 8000
+    Private ReadOnly blocks As New Dictionary(Of String, List(Of String))
 
     Public Function Reply(ByVal s As Session, ByVal request As String) As String
+        If request.StartsWith("GETBLOCK|") Then Return GetBlock(request.Split("|"c))
         Dim req As New XmlDocument
         Dim doc As New XmlDocument
         doc.LoadXml("<screenData/>")
@@ -13,10 +20,43 @@ Public Module WebApplication
             Script(doc, "alert(" & Js("Bad request: " & ex.Message) & ");")
             Return doc.OuterXml
         End Try
-        ' The fields sent come back in a script that names each with its value.
-        Dim fields = req.SelectNodes("//req/*").Cast(Of XmlNode)().Select(Function(n) Js(n.Name) & ":" & Js(n.InnerText))
-        Script(doc, "dbReply({account:" & Js(s.Account) & ",fields:{" & String.Join(",", fields) & "}});")
-        Return doc.OuterXml
+        Dim webService = req.SelectSingleNode("//dbWebService")
+        If webService IsNot Nothing Then
+            Dim ws = doc.CreateElement("ws")
+            ws.SetAttribute("account", s.Account)
+            ws.AppendChild(doc.CreateCDataSection(If(webService.SelectSingleNode("*") Is Nothing, webService.InnerText, webService.InnerXml)))
+            Return ws.OuterXml
+        End If
+        Dim security = req.SelectSingleNode("//security")
+        If security IsNot Nothing Then doc.DocumentElement.AppendChild(doc.ImportNode(security, True))
+        Dim action = If(req.SelectSingleNode("//baAction")?.InnerText, "")
+        If action = "GETSESSION" Then
+            Script(doc, "dbScreen({account:" & Js(s.Account) & ",screen:""INIT""});")
+        Else
+            ' The fields sent come back in a script that names the event and each field with its value.
+            Dim fields = req.SelectNodes("//field[@name]").Cast(Of XmlElement)().Select(Function(f) Js(f.GetAttribute("name")) & ":" & Js(f.GetAttribute("value"))).
+                Concat(req.SelectNodes("//req/*").Cast(Of XmlNode)().Select(Function(n) Js(n.Name) & ":" & Js(n.InnerText)))
+            Script(doc, "dbReply({account:" & Js(s.Account) & ",event:" & Js(If(req.SelectSingleNode("//eventSource")?.InnerText, "")) &
+                   ",type:" & Js(If(req.SelectSingleNode("//eventType")?.InnerText, "")) & ",fields:{" & String.Join(",", fields) & "}});")
+        End If
+        Dim text = doc.OuterXml
+        If text.Length <= BlockSize Then Return text
+        Dim name = "BLK" & Guid.NewGuid().ToString("N").Substring(0, 20)
+        Dim parts As New List(Of String)
+        For i = 0 To text.Length - 1 Step BlockSize
+            parts.Add(text.Substring(i, Math.Min(BlockSize, text.Length - i)))
+        Next
+        blocks(name) = parts
+        Return name & "|" & parts.Count
+    End Function
+
+    ''' <summary>Part i (from 1) of a long reply; the last part frees the reply.</summary>
+    Private Function GetBlock(ByVal request As String()) As String
+        Dim parts As List(Of String) = Nothing
+        If request.Length < 3 OrElse Not blocks.TryGetValue(request(1), parts) Then Return ""
+        Dim i = CInt(Val(request(2)))
+        If i >= parts.Count Then blocks.Remove(request(1))
+        Return If(i >= 1 AndAlso i <= parts.Count, parts(i - 1), "")
     End Function
 
     Private Sub Script(ByVal doc As XmlDocument, ByVal js As String)
