@@ -318,6 +318,8 @@ Partial Public Class dbSystem
 
         lastAction = " in reading request stream."
 
+        ' Mono has already read the body of a request to a mapped handler path such as webservice.ashx.
+        context.Request.InputStream.Position = 0
         Dim objReader As New System.IO.StreamReader(context.Request.InputStream)
         Dim sData As String = objReader.ReadToEnd()
         If InStr(context.Request.Headers("Content-type"), "application/json") > 0 Then
