@@ -1,0 +1,98 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' Starts the site with 001_QualeTo/start-site.sh on a free port of 127.0.0.1 and stops it at the
+''' end. The stand-in database is started first unless it already runs, and left running, since
+''' other test projects may be using it.
+''' </summary>
+Public Class SiteFixture
+    Implements IDisposable
+
+    Public ReadOnly Root As String
+    Public ReadOnly BaseUri As Uri
+    Private ReadOnly script As Process
+
+    Public Sub New()
+        Root = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(Root, "Backend.sln"))
+            Root = Path.GetDirectoryName(Root.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        If Not Listening(9003) Then
+            Dim server As New Process
+            server.StartInfo.FileName = Path.Combine(Root, "stubs", "MVServer", "bin", "Debug", "net48", "MVServer.exe")
+            server.StartInfo.UseShellExecute = False
+            server.StartInfo.RedirectStandardOutput = True
+            server.Start()
+            For i = 1 To 100
+                If Listening(9003) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+        End If
+        Dim free As New TcpListener(IPAddress.Loopback, 0)
+        free.Start()
+        Dim port = CType(free.LocalEndpoint, IPEndPoint).Port
+        free.Stop()
+        BaseUri = New Uri("http://127.0.0.1:" & port & "/")
+        script = New Process
+        script.StartInfo.FileName = "bash"
+        script.StartInfo.Arguments = Path.Combine(Root, "001_QualeTo", "start-site.sh") & " " & port
+        script.StartInfo.UseShellExecute = False
+        script.StartInfo.RedirectStandardOutput = True
+        script.StartInfo.RedirectStandardError = True
+        script.Start()
+        For i = 1 To 120
+            Try
+                If Hit("calmezo.aspx?ac=onsys", New CookieContainer).Contains("galbezaState") Then Exit For
+            Catch ex As WebException
+            End Try
+            Threading.Thread.Sleep(500)
+        Next
+    End Sub
+
+    Private Shared Function Listening(ByVal port As Integer) As Boolean
+        Try
+            Using New TcpClient("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>GETs a page of the site, or POSTs a body to it, and returns what it answers.</summary>
+    Public Function Hit(ByVal page As String, ByVal cookies As CookieContainer, Optional ByVal body As String = Nothing, Optional ByVal contentType As String = "text/xml") As String
+        Dim request = CType(WebRequest.Create(New Uri(BaseUri, page)), HttpWebRequest)
+        request.CookieContainer = cookies
+        request.Timeout = 60000
+        If body IsNot Nothing Then
+            request.Method = "POST"
+            request.ContentType = contentType
+            Dim data = Text.Encoding.UTF8.GetBytes(body)
+            Using stream = request.GetRequestStream()
+                stream.Write(data, 0, data.Length)
+            End Using
+        End If
+        Using response = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+            Return reader.ReadToEnd()
+        End Using
+    End Function
+
+    ''' <summary>The hit state that a reply hands the browser, to post back with the next hit.</summary>
+    Public Shared Function State(ByVal reply As String) As String
+        Return Regex.Match(reply, "galbezaState='([^']*)'").Groups(1).Value
+    End Function
+
+    ''' <summary>A browser's event hit: its state, the event and one field.</summary>
+    Public Shared Function EventXml(ByVal state As String, ByVal city As String) As String
+        Return "<request><galbezaState>" & state & "</galbezaState><AJAX><eventSource>btnSave</eventSource><eventType>click</eventType>" &
+               "<field name=""city"" value=""" & city & """/></AJAX></request>"
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Process.Start("kill", "-TERM " & script.Id).WaitForExit()
+        script.WaitForExit(10000)
+    End Sub
+End Class
