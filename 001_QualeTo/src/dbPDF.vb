@@ -17,7 +17,7 @@ Public Class dbPDF
         Dim sAppPath As String
         sAppPath = HttpContext.Current.Server.MapPath(HTML_FILE_URL)
 
-        Dim p1 As Integer = InStr(sAppPath, "\uploads")
+        Dim p1 As Integer = InStr(sAppPath, Path.DirectorySeparatorChar & "uploads")
         sAppPath = "file://" & Left(sAppPath, p1 - 1)
 
         Dim p2 As Integer = InStr(fullyQualifiedUrl, "/uploads")

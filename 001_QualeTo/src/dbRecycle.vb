@@ -14,7 +14,7 @@ Public Class dbRecycle
 
         Try
 
-            Dim physicalPath As String = HttpContext.Current.Request.PhysicalApplicationPath + "\\\\Web.config"
+            Dim physicalPath As String = Path.Combine(HttpContext.Current.Request.PhysicalApplicationPath, "web.config")
 
             File.SetLastWriteTimeUtc(physicalPath, DateTime.UtcNow)
 

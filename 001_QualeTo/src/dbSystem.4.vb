@@ -320,6 +320,7 @@ Partial Public Class dbSystem
 
             bSuccess = False
             iAttempts = 0
+            toBaSimulator(oXmlData)
             Do While bSuccess = False And iAttempts < 10
 
                   iAttempts = iAttempts + 1
@@ -336,6 +337,7 @@ Partial Public Class dbSystem
                   End Try
             Loop
             If bSuccess = True Then
+                  sReturn = BASimulator(sReturn, oXmlData)
 
                   If InStr(sReturn, "allowedext", CompareMethod.Text) > 0 Then
                         Dim sTestParam As String = ""

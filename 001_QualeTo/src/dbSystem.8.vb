@@ -201,6 +201,13 @@ Partial Public Class dbSystem
     ''' (galbezaState), which the browser posts back with its next hit.
     ''' </summary>
     Private Sub ProcessAndSendToBrowser(ByVal sData As String)
+        If sData.StartsWith("<screenData") AndAlso Not IsNothing(oHit) Then
+            Dim sAfter As String = CarryOutDirectives(sData)
+            If Not sAfter Is sData Then
+                ProcessAndSendToBrowser(sAfter)
+                Exit Sub
+            End If
+        End If
         lastDataToBrowser = sData
         context.Response.Clear()
         If hitPhase = "WEBSERVICE" Then
@@ -223,6 +230,117 @@ Partial Public Class dbSystem
             context.Response.ContentType = "text/javascript"
             context.Response.Write(sScript)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Carries out the directives of a database reply, each with the member or class that reads it.
+    ''' The results of those that have one go back to the database together (SendQuickToBA), and
+    ''' its reply is then the one for the browser; else the reply stays as it is.
+    ''' </summary>
+    Private Function CarryOutDirectives(ByVal sData As String) As String
+        Dim reply As New XmlDocument
+        Try
+            reply.LoadXml(sData)
+        Catch ex As XmlException
+            Return sData
+        End Try
+        Dim results As New XmlDocument
+        results.LoadXml("<results/>")
+        ChangeScreenRoot(reply, True)
+        For Each node As XmlNode In reply.DocumentElement.ChildNodes
+            Dim doc As New XmlDocument
+            doc.AppendChild(doc.ImportNode(node, True))
+            Select Case node.Name
+                Case "baAction" : ChangeBaAction(doc)
+                Case "setSessionVariable" : setSessionVariable(doc)
+                Case "setSessionVariableTemporary" : setSessionVariableTemporary(doc)
+                Case "nextSession" : nextSession(doc)
+                Case "changeSessionID" : ChangeSessionID(doc)
+                Case "changeW3account" : ChangeAccount(doc)
+                Case "baCookie" : WriteDBCookie(doc)
+                Case "ckEditor" : oSess.SetKey(node.SelectSingleNode("htmlKey").InnerText, node.OuterXml)
+                Case "rtfEditor" : oSess.SetKey(node.SelectSingleNode("rtfKey").InnerText, node.OuterXml)
+                Case "recycle"
+                    Dim oRecycle As New dbRecycle
+                    oRecycle.RecylePool()
+                Case "restartConnection" : connectionRestart(node.InnerText)
+                Case "restartConnections"
+                    If Not oApp("cons") Is Nothing Then
+                        For Each sKey As String In CType(oApp("cons"), Collection).Cast(Of dbConnection)().Select(Function(c) c.appKey).ToList()
+                            connectionRestart(sKey)
+                        Next
+                    End If
+                Case "pdf"
+                    Dim oPDF As New dbPDF
+                    oPDF.ConvertToPDF(Child(node, "htmlFileUrl", ""), Child(node, "pdfFileUrl", ""), Child(node, "insetX", "0"), Child(node, "insetY", "0"),
+                                      Child(node, "magnifyX", "1"), Child(node, "magnifyY", "1"), Child(node, "anchorX", "0"), Child(node, "anchorY", "0"),
+                                      Child(node, "rotateAngle", "0"), Child(node, "rotateAnchorX", "0"), Child(node, "rotateAnchorY", "0"), Child(node, "pageRotateAngle", "0"))
+                Case "getSessionVariable" : AddResult(results, node, getSessionVariable(node.Attributes("varName").Value))
+                Case "getSessionVariableTemporary" : AddResult(results, node, getSessionVariableTemporary(node.Attributes("varKey").Value, node.Attributes("varName").Value))
+                Case "baReadCookie" : AddResult(results, node, ReadDBCookie(doc))
+                Case "getQRImage"
+                    Dim oQR As New dbQR
+                    AddResult(results, node, oQR.getCode(Child(node, "qrHeader", ""), Child(node, "qrFooter", ""), Child(node, "qrCode", "")))
+                Case "validateQRImage"
+                    Dim oQR As New dbQR
+                    AddResult(results, node, oQR.ValidateCode(Child(node, "qrPin", ""), Child(node, "qrCode", "")))
+                Case "csvTOxlsx"
+                    Dim oXLS As New dbToXLS
+                    SetFields(oXLS, node)
+                    oXLS.csvPath = context.Server.MapPath(oXLS.csvPath)
+                    oXLS.excelPath = context.Server.MapPath(oXLS.excelPath)
+                    AddResult(results, node, oXLS.convertCSVtoXLS())
+                Case "ewaypci"
+                    Dim oEway As New ewayPCI
+                    AddResult(results, node, oEway.GetEWAY(doc.OuterXml))
+                Case "googlePrint"
+                    Dim oPrint As New googlePrint
+                    AddResult(results, node, oPrint.CloudPrint(node.OuterXml))
+                Case "remoteService"
+                    Dim oService As New dbRemoteService
+                    SetFields(oService, node)
+                    For Each header As XmlNode In node.SelectNodes("header")
+                        oService.wsAddHeader(header.Attributes("name").Value, header.InnerText)
+                    Next
+                    AddResult(results, node, oService.CallWebService())
+                Case "rest"
+                    AddResult(results, node, oRest.GetRest(node.OuterXml))
+            End Select
+        Next
+        If Not IsNothing(reply.SelectSingleNode("/screenData/changeQCODE")) Then ChangeQcode(reply)
+        If results.DocumentElement.HasChildNodes Then Return SendQuickToBA(results)
+        Return sData
+    End Function
+
+    Private Function Child(ByVal node As XmlNode, ByVal name As String, ByVal defaultValue As String) As String
+        Dim found As XmlNode = node.SelectSingleNode(name)
+        Return If(IsNothing(found), defaultValue, found.InnerText)
+    End Function
+
+    ''' <summary>Sets the public fields of a helper from the directive's children of the same names.</summary>
+    Private Sub SetFields(ByVal target As Object, ByVal node As XmlNode)
+        For Each element As XmlNode In node.ChildNodes
+            Dim field As Reflection.FieldInfo = target.GetType().GetField(element.Name)
+            If Not IsNothing(field) Then field.SetValue(target, CTypeDynamic(element.InnerText, If(field.FieldType Is GetType(Object), GetType(String), field.FieldType)))
+        Next
+    End Sub
+
+    ''' <summary>A directive's result, under the directive's name and attributes: as XML where it is XML, else as text.</summary>
+    Private Sub AddResult(ByVal results As XmlDocument, ByVal directive As XmlNode, ByVal value As String)
+        Dim result As XmlElement = results.DocumentElement.AppendChild(results.CreateElement(directive.Name))
+        For Each attribute As XmlAttribute In directive.Attributes
+            result.SetAttribute(attribute.Name, attribute.Value)
+        Next
+        Try
+            Dim fragment As XmlDocumentFragment = results.CreateDocumentFragment()
+            fragment.InnerXml = value
+            If Not IsNothing(fragment.FirstChild) AndAlso fragment.FirstChild.NodeType = XmlNodeType.Element Then
+                result.AppendChild(fragment)
+                Exit Sub
+            End If
+        Catch ex As XmlException
+        End Try
+        result.AppendChild(results.CreateCDataSection(value))
     End Sub
 
 End Class

@@ -61,7 +61,7 @@ Public Class ewayPCI
         rapidEndpoint = rootNode.SelectSingleNode("rapidEndpoint").InnerText
         apiKey = rootNode.SelectSingleNode("apiKey").InnerText
         password = rootNode.SelectSingleNode("password").InnerText
-        ewayTotalAmount = rootNode.SelectSingleNode("ewayTotalAmount").InnerText
+        ewayTotalAmount = Math.Round(Val(rootNode.SelectSingleNode("ewayTotalAmount").InnerText) * 100)
         ewayCardNumber = rootNode.SelectSingleNode("ewayCardNumber").InnerText
         ewayCVN = rootNode.SelectSingleNode("ewayCVN").InnerText
         ewayCardExpiryMonth = rootNode.SelectSingleNode("ewayCardExpiryMonth").InnerText

@@ -27,7 +27,11 @@ Public Module CaldeVelServer
                     If message Is Nothing OrElse message.StartsWith("!!999¡¡") Then Exit Do
                     Dim reply As String
                     SyncLock Gate
-                        reply = Answer(s, message)
+                        Try
+                            reply = Answer(s, message)
+                        Catch ex As Exception When Not TypeOf ex Is IOException
+                            reply = NOK & ex.Message
+                        End Try
                     End SyncLock
                     Send(stream, reply.Replace(vbLf, ChrW(127)).Replace(vbCr, "€"))
                 Loop

@@ -62,7 +62,11 @@ Public Module NetBasicServer
                     If request Is Nothing Then Exit Do
                     Dim reply As String()
                     SyncLock Gate
-                        reply = Answer(s, request)
+                        Try
+                            reply = Answer(s, request)
+                        Catch ex As Exception When Not TypeOf ex Is IOException
+                            reply = {"1", ex.Message}
+                        End Try
                     End SyncLock
                     Dim body = String.Join(ChrW(1), reply)
                     Dim data = Latin1.GetBytes(body.Length.ToString().PadLeft(10, "0"c) & body)

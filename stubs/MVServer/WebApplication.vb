@@ -2,8 +2,10 @@
 ' computes each reply from the request it is sent. The request is the back end's screenData
 ' (security counters, baAction, the browser's event and fields); the reply is a screenData that
 ' echoes the security node and carries a script (ajax): the entry point's first screen for
-' GETSESSION, else the event with its field values. A web service gets a <ws> reply. A reply
-' longer than BlockSize is handed out in blocks: first "name|count", then GETBLOCK|name|i.
+' GETSESSION, else the event with its field values and the results that the back end sends back
+' (what its directives yielded). A field named "directive" asks for that directive (XML) in the
+' reply. A web service gets a <ws> reply. A reply longer than BlockSize is handed out in blocks:
+' first "name|count", then GETBLOCK|name|i.
 
 Public Module WebApplication
     Public Const BlockSize As Integer = 8000
@@ -36,8 +38,16 @@ Public Module WebApplication
             ' The fields sent come back in a script that names the event and each field with its value.
             Dim fields = req.SelectNodes("//field[@name]").Cast(Of XmlElement)().Select(Function(f) Js(f.GetAttribute("name")) & ":" & Js(f.GetAttribute("value"))).
                 Concat(req.SelectNodes("//req/*").Cast(Of XmlNode)().Select(Function(n) Js(n.Name) & ":" & Js(n.InnerText)))
-            Script(doc, "dbReply({account:" & Js(s.Account) & ",event:" & Js(If(req.SelectSingleNode("//eventSource")?.InnerText, "")) &
-                   ",type:" & Js(If(req.SelectSingleNode("//eventType")?.InnerText, "")) & ",fields:{" & String.Join(",", fields) & "}});")
+            Dim results = req.DocumentElement.ChildNodes.Cast(Of XmlNode)().Where(Function(n) Not {"security", "baAction", "req", "AJAX"}.Contains(n.Name))
+            Script(doc, "dbReply({account:" & Js(s.Account) & ",session:" & s.Number & ",event:" & Js(If(req.SelectSingleNode("//eventSource")?.InnerText, "")) &
+                   ",type:" & Js(If(req.SelectSingleNode("//eventType")?.InnerText, "")) & ",fields:{" & String.Join(",", fields) & "}" &
+                   ",results:" & Js(String.Concat(results.Select(Function(n) n.OuterXml))) & "});")
+            Dim directive = req.SelectSingleNode("//field[@name='directive']/@value")
+            If directive IsNot Nothing Then
+                Dim fragment = doc.CreateDocumentFragment()
+                fragment.InnerXml = directive.Value
+                doc.DocumentElement.AppendChild(fragment)
+            End If
         End If
         Dim text = doc.OuterXml
         If text.Length <= BlockSize Then Return text
@@ -64,6 +74,6 @@ Public Module WebApplication
     End Sub
 
     Private Function Js(ByVal text As String) As String
-        Return """" & text.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n") & """"
+        Return """" & text.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace("]]>", "]]\x3e") & """"
     End Function
 End Module

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
+Imports Xunit
 
 ''' <summary>
 ''' Starts the site with 001_QualeTo/start-site.sh on a free port of 127.0.0.1 and stops it at the
@@ -80,19 +81,53 @@ Public Class SiteFixture
         End Using
     End Function
 
-    ''' <summary>The hit state that a reply hands the browser, to post back with the next hit.</summary>
-    Public Shared Function State(ByVal reply As String) As String
-        Return Regex.Match(reply, "galbezaState='([^']*)'").Groups(1).Value
-    End Function
-
-    ''' <summary>A browser's event hit: its state, the event and one field.</summary>
-    Public Shared Function EventXml(ByVal state As String, ByVal city As String) As String
-        Return "<request><galbezaState>" & state & "</galbezaState><AJAX><eventSource>btnSave</eventSource><eventType>click</eventType>" &
-               "<field name=""city"" value=""" & city & """/></AJAX></request>"
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Process.Start("kill", "-TERM " & script.Id).WaitForExit()
         script.WaitForExit(10000)
     End Sub
+End Class
+
+''' <summary>All test classes that use the site share one, and run one after another.</summary>
+<CollectionDefinition("site")>
+Public Class SiteCollection
+    Implements ICollectionFixture(Of SiteFixture)
+End Class
+
+''' <summary>
+''' A browser of the site: its cookies and the hit state that each reply hands it. New gets an
+''' entry point's first page; Send posts an event with its fields, as the browser's script does.
+''' </summary>
+Public Class Browser
+    Public ReadOnly Cookies As New CookieContainer
+    Public ReadOnly FirstPage As String
+    Private ReadOnly site As SiteFixture
+    Private ReadOnly page As String
+    Private state As String
+
+    Public Sub New(ByVal site As SiteFixture, ByVal ac As String)
+        Me.site = site
+        page = "calmezo.aspx?ac=" & ac
+        FirstPage = Keep(site.Hit(page, Cookies))
+    End Sub
+
+    ''' <summary>Keeps the state that a reply hands the browser and gives back the rest of the reply.</summary>
+    Private Function Keep(ByVal reply As String) As String
+        Dim found = Regex.Match(reply, "var galbezaState='([^']*)';")
+        If found.Success Then state = found.Groups(1).Value
+        Return reply.Replace(found.Value, "")
+    End Function
+
+    ''' <summary>Posts an event with fields (name, value) and gives back the script of the reply.</summary>
+    Public Function Send(ByVal fields As String(,), Optional ByVal query As String = "", Optional ByVal cookies As CookieContainer = Nothing) As String
+        Dim body As New Text.StringBuilder("<request><galbezaState>" & state & "</galbezaState><AJAX><eventSource>btnSave</eventSource><eventType>click</eventType>")
+        For i = 0 To fields.GetUpperBound(0)
+            body.Append("<field name=""" & fields(i, 0) & """ value=""" & System.Security.SecurityElement.Escape(fields(i, 1)) & """/>")
+        Next
+        Return Keep(site.Hit(page & query, If(cookies, Me.Cookies), body.Append("</AJAX></request>").ToString()))
+    End Function
+
+    ''' <summary>Posts an event that asks the stand-in application for a directive in its reply.</summary>
+    Public Function Directive(ByVal xml As String) As String
+        Return Send({{"directive", xml}})
+    End Function
 End Class

@@ -2,9 +2,8 @@ Imports System.IO
 Imports System.Net
 Imports Xunit
 
+<Collection("site")>
 Public Class SiteTests
-    Implements IClassFixture(Of SiteFixture)
-
     Private ReadOnly site As SiteFixture
 
     Public Sub New(ByVal fixture As SiteFixture)
@@ -14,30 +13,26 @@ Public Class SiteTests
     <Fact>
     Public Sub InitThroughEitherHostTypeGivesThePageAndTheBrowserCookie()
         For Each entry In {({"onsys", "DEMO"}), ({"onware", "DBINET.DEMO"})}
-            Dim cookies As New CookieContainer
-            Dim page = site.Hit("calmezo.aspx?ac=" & entry(0), cookies)
-            Assert.StartsWith("<!DOCTYPE html>", page)
-            Assert.Contains("';dbScreen({account:""" & entry(1) & """,screen:""INIT""});</script>", page)
-            Assert.True(cookies.GetCookies(site.BaseUri)("IDBrowser").Value.Length > 64)
+            Dim browser As New Browser(site, entry(0))
+            Assert.StartsWith("<!DOCTYPE html>", browser.FirstPage)
+            Assert.Contains("<script>dbScreen({account:""" & entry(1) & """,screen:""INIT""});</script>", browser.FirstPage)
+            Assert.True(browser.Cookies.GetCookies(site.BaseUri)("IDBrowser").Value.Length > 64)
         Next
     End Sub
 
     <Fact>
     Public Sub EventRoundTripsWithTheBrowserCookieAndReloadsWithout()
-        Dim cookies As New CookieContainer
-        Dim state = SiteFixture.State(site.Hit("calmezo.aspx?ac=onsys", cookies))
-        Dim script = site.Hit("calmezo.aspx?ac=onsys", cookies, SiteFixture.EventXml(state, "Bath"))
-        Assert.Contains("dbReply({account:""DEMO"",event:""btnSave"",type:""click"",fields:{""city"":""Bath""}});", script)
+        Dim browser As New Browser(site, "onsys")
+        Dim script = browser.Send({{"city", "Bath"}})
+        Assert.Contains("event:""btnSave"",type:""click"",fields:{""city"":""Bath""}", script)
         Assert.Contains("sessionStorage.setItem('tabStore'", script)
-        Assert.Contains("reloadUrl(100)", site.Hit("calmezo.aspx?ac=onsys", New CookieContainer, SiteFixture.EventXml(state, "Bath")))
+        Assert.Contains("reloadUrl(100)", browser.Send({{"city", "Bath"}}, cookies:=New CookieContainer))
     End Sub
 
     <Fact>
     Public Sub LongReplyIsFetchedInBlocks()
-        Dim cookies As New CookieContainer
-        Dim state = SiteFixture.State(site.Hit("calmezo.aspx?ac=onware", cookies))
         Dim big As New String("z"c, 20000)
-        Assert.Contains("""city"":""" & big & """}", site.Hit("calmezo.aspx?ac=onware", cookies, SiteFixture.EventXml(state, big)))
+        Assert.Contains("""city"":""" & big & """}", New Browser(site, "onware").Send({{"city", big}}))
     End Sub
 
     <Fact>
