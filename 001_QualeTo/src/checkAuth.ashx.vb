@@ -33,7 +33,7 @@ Public Class checkAuth
             If Len(cookieVal) = 0 Then
                 Return False
             End If
-            Dim sauthkey As String = "YOUR_AUTH_TOKEN_KEY"
+            Dim sauthkey As String = "<TOKEN_COOKIE_KEY>"
             Dim sFullToken As String = oEnc.AES_Decrypt(cookieVal, sauthkey)
             Dim token_year As String = Mid(sFullToken, 1, 4)
             Dim token_month As String = Mid(sFullToken, 5, 2)

@@ -1,4 +1,4 @@
-Partial Class codeEditor
+Partial Public Class codeEditor
     Inherits System.Web.UI.Page
     Dim oSetup As New dbConfig
     Dim oScrambler As New dbScrambler
@@ -61,6 +61,7 @@ Partial Class codeEditor
     End Function
 
     Public Function setup(ByVal sKey As String) As String
+        oSetup.selectPath = "//setup"
         setup = oSetup.GetValue(sKey, False)
     End Function
 

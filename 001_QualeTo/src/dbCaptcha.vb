@@ -25,7 +25,7 @@ Partial Public Class dbCaptcha
         Dim font As System.Drawing.Font = New System.Drawing.Font("arial", 30, System.Drawing.FontStyle.Regular)
         Dim sKey As String = context.Request.QueryString("key")
         Dim oEnc As New encdec
-        sKey = oEnc.simpleShuffle(sKey)
+        sKey = oEnc.simpleDeshuffle(sKey)
         Dim bmpCaptcha As Bitmap
         On Error Resume Next
         bmpCaptcha = GenerateCaptcha(sKey)

@@ -144,6 +144,7 @@ Partial Public Class dbSystem
         security.SetAttribute("IDConnect", oHit.connectionID)
         security.SetAttribute("baAction", oHit.baAction)
         security.SetAttribute("screenRoot", oHit.screenRoot)
+        security.SetAttribute("loginDisplay", oHit.loginDisplay)
         doc.SelectSingleNode("/screenData/baAction").AppendChild(doc.CreateTextNode(oHit.baAction))
         doc.SelectSingleNode("/screenData/req").InnerText = oHit.DBreq
         Return doc
@@ -182,6 +183,12 @@ Partial Public Class dbSystem
         oHit.IDHit = "1"
         oHit.IDBCnt = CInt(Val(oHit.IDBCnt)) + 1
         oHit.baAction = "GETSESSION"
+        ' After a sign-in, dbloginreturn.aspx leaves the user's e-mail in the keyStore under dbssoqs.
+        Dim sSignInKey As String = context.Request.QueryString("dbssoqs")
+        If Len(sSignInKey) > 0 Then
+            oHit.loginDisplay = oSess.GetKey(sSignInKey)
+            oSess.DeleteKey(sSignInKey)
+        End If
         SetIDBrowser()
         Return GetBAData(prepareSecurityNode())
     End Function

@@ -58,7 +58,7 @@ Public Class isready : Implements System.Web.IHttpHandler
     End Function
     Private Function isFileReady(ByVal infile) As String
         Dim sfileName As String = Replace(infile, ".pdf", ".progress", , , vbTextCompare)
-        sfileName = Replace(sfileName, "uploads\", "uplprogress\", , , vbTextCompare)
+        sfileName = Replace(sfileName, "uploads" & Path.DirectorySeparatorChar, "uplprogress" & Path.DirectorySeparatorChar, , , vbTextCompare)
         Dim sreturn As String = ""
         Try
 

@@ -58,7 +58,7 @@ Public Class uploadrd
             End If
             Dim ctr As New encdec
 
-            Dim tastateu As String = ctr.AES_Decrypt(xx, "YOUR_AES_KEY")
+            Dim tastateu As String = ctr.AES_Decrypt(xx, "YOUR_UPLOAD_COOKIE_KEY")
             Dim ctrlXml = New XmlDocument
             ctrlXml.LoadXml(tastateu)
 

@@ -33,7 +33,7 @@ Public Module WebApplication
         If security IsNot Nothing Then doc.DocumentElement.AppendChild(doc.ImportNode(security, True))
         Dim action = If(req.SelectSingleNode("//baAction")?.InnerText, "")
         If action = "GETSESSION" Then
-            Script(doc, "dbScreen({account:" & Js(s.Account) & ",screen:""INIT""});")
+            Script(doc, "dbScreen({account:" & Js(s.Account) & ",user:" & Js(If(req.SelectSingleNode("//security/@loginDisplay")?.Value, "")) & ",screen:""INIT""});")
         Else
             ' The fields sent come back in a script that names the event and each field with its value.
             Dim fields = req.SelectNodes("//field[@name]").Cast(Of XmlElement)().Select(Function(f) Js(f.GetAttribute("name")) & ":" & Js(f.GetAttribute("value"))).

@@ -63,6 +63,35 @@ Public Class SiteFixture
         End Try
     End Function
 
+    ''' <summary>
+    ''' A request to the site as a caller sends it: the status, the headers and the body of the
+    ''' answer, also when it is an error; redirects are not followed.
+    ''' </summary>
+    Public Function Fetch(ByVal page As String, Optional ByVal body As Byte() = Nothing, Optional ByVal contentType As String = "text/xml",
+                          Optional ByVal cookies As CookieContainer = Nothing, Optional ByVal headers As WebHeaderCollection = Nothing) As Tuple(Of Integer, WebHeaderCollection, String)
+        Dim request = CType(WebRequest.Create(New Uri(BaseUri, page)), HttpWebRequest)
+        request.AllowAutoRedirect = False
+        request.ServicePoint.Expect100Continue = False
+        request.CookieContainer = If(cookies, New CookieContainer)
+        If headers IsNot Nothing Then request.Headers.Add(headers)
+        If body IsNot Nothing Then
+            request.Method = "POST"
+            request.ContentType = contentType
+            Using stream = request.GetRequestStream()
+                stream.Write(body, 0, body.Length)
+            End Using
+        End If
+        Dim response As HttpWebResponse
+        Try
+            response = CType(request.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            response = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using reader As New StreamReader(response.GetResponseStream(), Text.Encoding.GetEncoding("iso-8859-1"))
+            Return Tuple.Create(CInt(response.StatusCode), response.Headers, reader.ReadToEnd())
+        End Using
+    End Function
+
     ''' <summary>GETs a page of the site, or POSTs a body to it, and returns what it answers.</summary>
     Public Function Hit(ByVal page As String, ByVal cookies As CookieContainer, Optional ByVal body As String = Nothing, Optional ByVal contentType As String = "text/xml") As String
         Dim request = CType(WebRequest.Create(New Uri(BaseUri, page)), HttpWebRequest)

@@ -15,7 +15,7 @@ Public Class SiteTests
         For Each entry In {({"onsys", "DEMO"}), ({"onware", "DBINET.DEMO"})}
             Dim browser As New Browser(site, entry(0))
             Assert.StartsWith("<!DOCTYPE html>", browser.FirstPage)
-            Assert.Contains("<script>dbScreen({account:""" & entry(1) & """,screen:""INIT""});</script>", browser.FirstPage)
+            Assert.Contains("<script>dbScreen({account:""" & entry(1) & """,user:"""",screen:""INIT""});</script>", browser.FirstPage)
             Assert.True(browser.Cookies.GetCookies(site.BaseUri)("IDBrowser").Value.Length > 64)
         Next
     End Sub

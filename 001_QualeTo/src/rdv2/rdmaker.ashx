@@ -1,0 +1,1 @@
+<%@ WebHandler Class="QualeTo.rdv2.rdmaker" %>
