@@ -13,10 +13,6 @@ Public Class DirectiveTests
         site = fixture
     End Sub
 
-    Private Function SitePath(ByVal ParamArray parts As String()) As String
-        Return Path.Combine({site.Root, "001_QualeTo", "src"}.Concat(parts).ToArray())
-    End Function
-
     <Fact>
     Public Sub SessionVariableIsSetAndReadBack()
         Dim browser As New Browser(site, "onsys")
@@ -46,7 +42,7 @@ Public Class DirectiveTests
         Dim setup = Regex.Match(browser.Directive("<getQRImage><qrHeader>Acme</qrHeader><qrFooter>bob</qrFooter><qrCode>mysecretcode</qrCode></getQRImage>"),
                                 "OK\|\|\|(\w+)\|\|\|\S*/images/qr/(\w+\.png)")
         Assert.True(setup.Success)
-        Assert.True(File.Exists(SitePath("images", "qr", setup.Groups(2).Value)))
+        Assert.True(File.Exists(site.SitePath("images", "qr", setup.Groups(2).Value)))
         Dim pin = New OtpNet.Totp(Text.Encoding.UTF8.GetBytes("mysecretcode")).ComputeTotp()
         Assert.Contains("<validateQRImage><![CDATA[True]]", browser.Directive("<validateQRImage><qrPin>" & pin & "</qrPin><qrCode>mysecretcode</qrCode></validateQRImage>"))
         Dim wrong = If(pin = "000000", "111111", "000000")
@@ -56,19 +52,19 @@ Public Class DirectiveTests
     <Fact>
     Public Sub CsvBecomesAnXlsxThatEPPlusReads()
         Dim name = "t" & Guid.NewGuid().ToString("N")
-        File.WriteAllText(SitePath("uploads", name & ".csv"), "part,qty" & vbLf & "bolt,12" & vbLf & "nut,30" & vbLf)
+        File.WriteAllText(site.SitePath("uploads", name & ".csv"), "part,qty" & vbLf & "bolt,12" & vbLf & "nut,30" & vbLf)
         Try
             Assert.Contains("<csvTOxlsx><![CDATA[OK]]", New Browser(site, "onsys").Directive(
                 "<csvTOxlsx><csvPath>uploads/" & name & ".csv</csvPath><excelPath>uploads/" & name & ".xlsx</excelPath><formatDelimiter>,</formatDelimiter>" &
                 "<wks>Stock</wks><textDelimiterASCI>0</textDelimiterASCI><rowDelimiterASCI>10</rowDelimiterASCI></csvTOxlsx>"))
-            Using package As New OfficeOpenXml.ExcelPackage(New FileInfo(SitePath("uploads", name & ".xlsx")))
+            Using package As New OfficeOpenXml.ExcelPackage(New FileInfo(site.SitePath("uploads", name & ".xlsx")))
                 Dim sheet = package.Workbook.Worksheets("Stock")
                 Assert.Equal("bolt", sheet.Cells(2, 1).Text)
                 Assert.Equal(30.0, CDbl(sheet.Cells(3, 2).Value))
             End Using
         Finally
-            File.Delete(SitePath("uploads", name & ".csv"))
-            File.Delete(SitePath("uploads", name & ".xlsx"))
+            File.Delete(site.SitePath("uploads", name & ".csv"))
+            File.Delete(site.SitePath("uploads", name & ".xlsx"))
         End Try
     End Sub
 
@@ -127,7 +123,7 @@ Public Class DirectiveTests
 
     <Fact>
     Public Sub PdfDirectiveIsRefusedAtTheLicenceCall()
-        Dim debugDir = SitePath("debug")
+        Dim debugDir = site.SitePath("debug")
         Dim logs = Directory.GetFiles(debugDir).ToList()
         Dim browser As New Browser(site, "onsys")
         browser.Send({{"city", "Hull"}})
@@ -142,6 +138,6 @@ Public Class DirectiveTests
                                              "<htmlContent><![CDATA[<p>Dear customer</p>]]></htmlContent></ckEditor>")
         Dim page = site.Hit("htmlEditor.aspx?ckKey=" & key, New CookieContainer)
         Assert.Contains("var htmlContent = ""\u003cp\u003eDear customer\u003c/p\u003e"", printButton = ""false"", htmlReadOnly = ""true"";", page)
-        Assert.False(File.Exists(SitePath("keyStore", key)))
+        Assert.False(File.Exists(site.SitePath("keyStore", key)))
     End Sub
 End Class

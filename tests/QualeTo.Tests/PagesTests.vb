@@ -13,10 +13,6 @@ Public Class PagesTests
         site = fixture
     End Sub
 
-    Private Function SitePath(ByVal ParamArray parts As String()) As String
-        Return Path.Combine({site.Root, "001_QualeTo", "src"}.Concat(parts).ToArray())
-    End Function
-
     Private Shared Function Form(ByVal ParamArray pairs As String()) As Byte()
         Dim fields As New List(Of String)
         For i = 0 To pairs.Length - 1 Step 2
@@ -56,7 +52,7 @@ Public Class PagesTests
     <Fact>
     Public Sub ProtectedFileNeedsAFreshTokenOrThePdfConsoleHeader()
         Dim name = "t" & Guid.NewGuid().ToString("N") & ".pdf"
-        File.WriteAllText(SitePath("uploads", name), "%PDF-1.4 protected")
+        File.WriteAllText(site.SitePath("uploads", name), "%PDF-1.4 protected")
         Try
             Dim enc As New encdec
             Dim Token = Function(minutes As Integer)
@@ -69,7 +65,7 @@ Public Class PagesTests
             Assert.Equal("%PDF-1.4 protected", site.Fetch("uploads/" & name, cookies:=Token(30)).Item3)
             Assert.Equal("%PDF-1.4 protected", site.Fetch("uploads/" & name, headers:=New WebHeaderCollection From {{"PDFConsole", "GalbeZa"}}).Item3)
         Finally
-            File.Delete(SitePath("uploads", name))
+            File.Delete(site.SitePath("uploads", name))
         End Try
     End Sub
 
@@ -80,8 +76,8 @@ Public Class PagesTests
         Dim contentType As String = Nothing
         Dim ok = site.Fetch("uploadrd.ashx?f=f1&p=P1&i=1", Upload("note.txt", "hello", contentType), contentType, browser.Cookies).Item3
         Assert.Matches("^OK_\w{4}_note\.txt$", ok)
-        Assert.Equal("hello", File.ReadAllText(SitePath("uploads", ok.Substring(3))))
-        File.Delete(SitePath("uploads", ok.Substring(3)))
+        Assert.Equal("hello", File.ReadAllText(site.SitePath("uploads", ok.Substring(3))))
+        File.Delete(site.SitePath("uploads", ok.Substring(3)))
         Assert.Equal("FAIL_Invalid file type:.exe", site.Fetch("uploadrd.ashx?f=f1&p=P1&i=1", Upload("tool.exe", "MZ", contentType), contentType, browser.Cookies).Item3)
         Assert.Equal("FAIL_Total size of files exceeds the allowed limit of 0.01 MB.",
                      site.Fetch("uploadrd.ashx?f=f1&p=P1&i=1", Upload("big.txt", New String("x"c, 20000), contentType), contentType, browser.Cookies).Item3)
@@ -90,8 +86,8 @@ Public Class PagesTests
         Dim cookies As New CookieContainer
         site.Fetch("uploadTest.aspx", cookies:=cookies)
         Dim varKey = Uri.UnescapeDataString(cookies.GetCookies(site.BaseUri)("upload").Value).Split("|"c)(0)
-        Assert.StartsWith(varKey & "|UPLOADS/|", Uri.UnescapeDataString(File.ReadAllText(SitePath("keyStore", varKey))))
-        File.Delete(SitePath("keyStore", varKey))
+        Assert.StartsWith(varKey & "|UPLOADS/|", Uri.UnescapeDataString(File.ReadAllText(site.SitePath("keyStore", varKey))))
+        File.Delete(site.SitePath("keyStore", varKey))
     End Sub
 
     <Fact>
@@ -105,12 +101,12 @@ Public Class PagesTests
         Dim state = Regex.Match(location, "^https://accounts\.google\.com/o/oauth2/auth\?scope=email&state=go(\w{32})&redirect_uri=(\S+?)&client_id=YOUR_GOOGLE_CLIENT_ID")
         Assert.True(state.Success)
         Assert.Equal(New Uri(site.BaseUri, "dbloginreturn.aspx").AbsoluteUri, Uri.UnescapeDataString(state.Groups(2).Value))
-        Assert.Equal(state.Groups(1).Value, File.ReadAllText(SitePath("keyStore", "loginstate_" & state.Groups(1).Value)))
+        Assert.Equal(state.Groups(1).Value, File.ReadAllText(site.SitePath("keyStore", "loginstate_" & state.Groups(1).Value)))
 
         Dim handOver = Guid.NewGuid().ToString("N")
-        File.WriteAllText(SitePath("keyStore", handOver), "ann@customer.example")
+        File.WriteAllText(site.SitePath("keyStore", handOver), "ann@customer.example")
         Assert.Contains("dbScreen({account:""DEMO"",user:""ann@customer.example""", site.Hit("calmezo.aspx?dbssoqs=" & handOver, New CookieContainer))
-        Assert.False(File.Exists(SitePath("keyStore", handOver)))
+        Assert.False(File.Exists(site.SitePath("keyStore", handOver)))
     End Sub
 
     <Fact>
@@ -140,7 +136,7 @@ Public Class PagesTests
 
     <Fact>
     Public Sub EmailTestSendsThroughTheConfiguredServer()
-        Dim configFile = SitePath("admin", "db.config")
+        Dim configFile = site.SitePath("admin", "db.config")
         Dim config = File.ReadAllText(configFile)
         Dim smtp As New SmtpListener
         Try
@@ -157,7 +153,7 @@ Public Class PagesTests
 
     <Fact>
     Public Sub ConfigIsEncryptedAndTheSiteKeepsWorking()
-        Dim admin = SitePath("admin")
+        Dim admin = site.SitePath("admin")
         Dim config = File.ReadAllText(Path.Combine(admin, "db.config"))
         Try
             Dim page = site.Fetch("enc.aspx").Item3
@@ -183,12 +179,12 @@ Public Class PagesTests
         Assert.Equal("1", site.Fetch("isready.ashx?getpdfsize=true").Item3)
         Dim name = "t" & Guid.NewGuid().ToString("N")
         Assert.Equal("1/100/1000", site.Fetch("isready.ashx?p=uploads/" & name & ".pdf").Item3)
-        File.WriteAllText(SitePath("uplprogress", name & ".progress"), "3/6/250")
+        File.WriteAllText(site.SitePath("uplprogress", name & ".progress"), "3/6/250")
         Assert.Equal("3/6/250", site.Fetch("isready.ashx?p=uploads/" & name & ".pdf").Item3)
-        File.WriteAllText(SitePath("uploads", name & ".pdf"), "%PDF")
+        File.WriteAllText(site.SitePath("uploads", name & ".pdf"), "%PDF")
         Assert.Equal("OK", site.Fetch("isready.ashx?p=uploads/" & name & ".pdf").Item3)
-        Assert.False(File.Exists(SitePath("uplprogress", name & ".progress")))
-        File.Delete(SitePath("uploads", name & ".pdf"))
+        Assert.False(File.Exists(site.SitePath("uplprogress", name & ".progress")))
+        File.Delete(site.SitePath("uploads", name & ".pdf"))
     End Sub
 
     <Fact>
@@ -221,11 +217,11 @@ Public Class PagesTests
     <Fact>
     Public Sub RtfEditorLoadsItsKeyAndSavesTheEditedText()
         Dim key = Guid.NewGuid().ToString("N")
-        File.WriteAllText(SitePath("keyStore", key), "<rtfEditor><rtfKey>" & key & "</rtfKey><rtfReadOnly>false</rtfReadOnly><printButton>true</printButton>" &
+        File.WriteAllText(site.SitePath("keyStore", key), "<rtfEditor><rtfKey>" & key & "</rtfKey><rtfReadOnly>false</rtfReadOnly><printButton>true</printButton>" &
                           "<rtfContent><![CDATA[" & Uri.EscapeDataString("{\rtf1 Dear customer}") & "]]></rtfContent></rtfEditor>")
         Dim page = site.Fetch("zalnelix/rtfEditor.aspx?rtfKey=" & key).Item3
         Assert.Contains("<textarea id=""TextControl1"" name=""TextControl1"">{\rtf1 Dear customer}</textarea>", page)
-        Assert.False(File.Exists(SitePath("keyStore", key)))
+        Assert.False(File.Exists(site.SitePath("keyStore", key)))
         Dim saved = site.Fetch("zalnelix/rtfEditor.aspx?rtfKey=" & key, Form(HiddenFields(page).Concat({"TextControl1", "{\rtf1 Edited}", "Button1", "Save"}).ToArray()), "application/x-www-form-urlencoded").Item3
         Assert.Contains("getrtf('{\\rtf1 Edited}')", saved)
     End Sub

@@ -53,6 +53,11 @@ Public Class SiteFixture
         Next
     End Sub
 
+    ''' <summary>A path below the site's root folder.</summary>
+    Public Function SitePath(ByVal ParamArray parts As String()) As String
+        Return Path.Combine({Root, "001_QualeTo", "src"}.Concat(parts).ToArray())
+    End Function
+
     Private Shared Function Listening(ByVal port As Integer) As Boolean
         Try
             Using New TcpClient("127.0.0.1", port)
