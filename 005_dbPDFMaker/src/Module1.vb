@@ -128,7 +128,7 @@ Module Module1
             End Try
 
             lastModified = File.GetLastWriteTime(HTMLFilePath)
-            vHTMLFilePath = Split(HTMLFilePath, "\")
+            vHTMLFilePath = Split(Replace(HTMLFilePath, "/", "\"), "\")
             TestPoint("TP101.1")
             upath = UBound(vHTMLFilePath)
             htmlFileName = vHTMLFilePath(upath)

@@ -185,7 +185,7 @@ Public Class dbHtmlToPdf
         updateStatus = False
 
         statusFile = Replace(outputPDFPath, ".pdf", ".progress", , , vbTextCompare)
-        statusFile = Replace(statusFile, "\uploads\", "\uplprogress\", , , vbTextCompare)
+        statusFile = Replace(statusFile, Path.DirectorySeparatorChar & "uploads" & Path.DirectorySeparatorChar, Path.DirectorySeparatorChar & "uplprogress" & Path.DirectorySeparatorChar, , , vbTextCompare)
         Try
             System.IO.File.WriteAllText(statusFile, mystatus)
             updateStatus = False

@@ -403,7 +403,7 @@ Public Class makePDF
                     Dim fInfo As New FileInfo(sf)
                     If isMaskOKToPick(fInfo, calmezo) Then
                         queueCount += 1
-                        Dim pList = Process.GetProcessesByName("dbpdfmaker")
+                        Dim pList = Process.GetProcesses().Where(AddressOf IsPdfMaker).ToArray()
                         ' A file is handed over only while fewer converter processes are running
                         ' than the limit, and only when its size is at least pdfProcessSize. A
                         ' pdfProcessSize of -1, which is the value when the setting is missing or
@@ -523,6 +523,15 @@ Public Class makePDF
         Next
 
     End Sub
+
+    ''' <summary>A converter run: by its name, or under Mono, where it runs as mono, by its command line.</summary>
+    Private Function IsPdfMaker(ByVal p As Process) As Boolean
+        Try
+            Return LCase(p.ProcessName) = "dbpdfmaker" OrElse LCase(File.ReadAllText("/proc/" & p.Id & "/cmdline")).Contains("dbpdfmaker.exe")
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
 
     Function isMaskOKToPick(ByVal finf As FileInfo, ByVal calmezo As Xml.XmlNode) As Boolean
         Try

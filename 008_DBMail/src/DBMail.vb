@@ -362,6 +362,7 @@ SKP:
             mimeType = rk.GetValue("Content Type").ToString()
 
         End If
+        If rk Is Nothing Then mimeType = System.Web.MimeMapping.GetMimeMapping(filePath)
 
         Return mimeType
     End Function
@@ -372,7 +373,7 @@ SKP:
 
         Dim mLog As New mailLog
 
-        If eSmtpUseCommaDelimiter <> "true" Then
+        If eSmtpUseCommaDelimiter = "true" Then
             '' Deal with comma delimited
             If Len(xAdr) < 3 Then mLog.logMail("FAILED - " & sendGridtxt & " - ", xEmlFileName, xAdr, " ERROR: No email address in '" & fieldName & "' field..", xmldom) : Return ret
 
@@ -435,7 +436,8 @@ SKP:
 
         Select Case convType
             Case "PDF"
-
+                convPDF(oNode)
+                Return Replace(oNode.SelectSingleNode("attPath").InnerText, ".html", ".pdf", 1, -1, CompareMethod.Text)
             Case "XLS"
 
                 Return convXLS(oNode)

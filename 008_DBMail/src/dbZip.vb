@@ -12,7 +12,8 @@ Public Class dbZip
         End If
 
         outFile = Application.StartupPath & "\zips"
-        Dim tmp = Replace(filePath, "process", "zips", 1, -1, vbTextCompare)
+        Directory.CreateDirectory(outFile)
+        Dim tmp = Path.Combine(outFile, Path.GetFileName(filePath))
         If (File.Exists(tmp)) Then
             File.Delete(tmp)
         End If

@@ -7,6 +7,7 @@ Public Class mailLog
         Dim logBackupFileName1 = Path.Combine(Application.StartupPath, "emailLog/emailLog_OLD1.txt")
         Dim logBackupFileName2 = Path.Combine(Application.StartupPath, "emailLog/emailLog_OLD2.txt")
         If Not Directory.Exists(logFilePath) Then
+            Directory.CreateDirectory(logFilePath)
         End If
         Try
             Dim fsize As Long

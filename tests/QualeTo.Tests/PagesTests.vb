@@ -138,17 +138,18 @@ Public Class PagesTests
     Public Sub EmailTestSendsThroughTheConfiguredServer()
         Dim configFile = site.SitePath("admin", "db.config")
         Dim config = File.ReadAllText(configFile)
-        Dim smtp As New SmtpListener
-        Try
-            File.WriteAllText(configFile, config.Replace("<smtpPort>25</smtpPort>", "<smtpPort>" & smtp.Port & "</smtpPort>"))
-            Assert.Contains("value=""admin@localhost""", site.Fetch("emailTest.aspx").Item3)
-            site.Fetch("emailTest.aspx", Form("tfrom", "shop@customer.example", "msgsender", "", "tto", "ann@customer.example", "CC", "", "BCC", ""), "application/x-www-form-urlencoded")
-            Assert.True(smtp.Received.Wait(30000))
-            Assert.Contains("Subject: Test Subject", smtp.Received.Result)
-            Assert.Contains("To: ann@customer.example", smtp.Received.Result)
-        Finally
-            File.WriteAllText(configFile, config)
-        End Try
+        Using smtp As New SmtpListener
+            Try
+                File.WriteAllText(configFile, config.Replace("<smtpPort>25</smtpPort>", "<smtpPort>" & smtp.Port & "</smtpPort>"))
+                Assert.Contains("value=""admin@localhost""", site.Fetch("emailTest.aspx").Item3)
+                site.Fetch("emailTest.aspx", Form("tfrom", "shop@customer.example", "msgsender", "", "tto", "ann@customer.example", "CC", "", "BCC", ""), "application/x-www-form-urlencoded")
+                Dim message = smtp.NextMessage()
+                Assert.Contains("Subject: Test Subject", message)
+                Assert.Contains("To: ann@customer.example", message)
+            Finally
+                File.WriteAllText(configFile, config)
+            End Try
+        End Using
     End Sub
 
     <Fact>

@@ -7,7 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' Starts the site with 001_QualeTo/start-site.sh on a free port of 127.0.0.1 and stops it at the
 ''' end. The stand-in database is started first unless it already runs, and left running, since
-''' other test projects may be using it.
+''' other test projects may be using it. One test project at a time has the site: the others wait
+''' for its lock file.
 ''' </summary>
 Public Class SiteFixture
     Implements IDisposable
@@ -15,8 +16,17 @@ Public Class SiteFixture
     Public ReadOnly Root As String
     Public ReadOnly BaseUri As Uri
     Private ReadOnly script As Process
+    Private ReadOnly siteLock As FileStream
 
     Public Sub New()
+        For i = 1 To 1200
+            Try
+                siteLock = New FileStream(Path.Combine(Path.GetTempPath(), "backend-site-tests.lock"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+                Exit For
+            Catch ex As IOException
+                Threading.Thread.Sleep(500)
+            End Try
+        Next
         Root = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(Root, "Backend.sln"))
             Root = Path.GetDirectoryName(Root.TrimEnd(Path.DirectorySeparatorChar))
@@ -118,6 +128,7 @@ Public Class SiteFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         Process.Start("kill", "-TERM " & script.Id).WaitForExit()
         script.WaitForExit(10000)
+        siteLock.Dispose()
     End Sub
 End Class
 
