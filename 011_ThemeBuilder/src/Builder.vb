@@ -62,7 +62,7 @@ Public Class Builder
 
         ' Every file here must load as a Bitmap, since BuildImages overwrites each copy.
         For Each fil As String In IO.Directory.GetFiles(oldFolderImages)
-            Dim filu = Replace(fil, "template\dbdefault", "theme\" & nyfil)
+            Dim filu = Replace(fil, oldFolderImages, oldFolderImagesT)
             IO.File.Copy(fil, filu)
 
         Next
@@ -117,7 +117,7 @@ Public Class Builder
         Dim newWindowColorText As String = Split(vcibase, ".")(1)
 
         For Each fil As String In IO.Directory.GetFiles(oldFolderImages)
-            Dim filu = Replace(fil, "template\dbdefault", "theme\" & cssNameNew)
+            Dim filu = Replace(fil, oldFolderImages, GetMyPath("css/theme/" & cssNameNew & "/images"))
             Dim newBaseColor As String = ""
             If InStr(fil, "selectdarkbg.png") > 0 Then
                 newBaseColor = newBaseColorText
@@ -225,8 +225,8 @@ Public Class Builder
     End Function
 
     Private Function GetMyPath(ByVal virPath) As Object
-        ' root must end with a backslash.
-        Return root & Replace(virPath, "/", "\")
+        ' root must end with a path separator.
+        Return root & Replace(virPath, "/", IO.Path.DirectorySeparatorChar)
     End Function
     Private Sub DeleteDirectory(ByVal path As String)
         For Each subDirectory In IO.Directory.GetDirectories(path)
