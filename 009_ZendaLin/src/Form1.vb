@@ -53,7 +53,7 @@ Public Class Form1
         For Each xmlNode As System.Xml.XmlNode In xmlNodeList
             input = xmlNode.InnerText
             Try
-                oEnc.AES_Decrypt(input, "")
+                oEnc.AES_Decrypt(input, "YOUR_ENCRYPTION_KEY")
             Catch ex As Exception
                 xmlNode.InnerText = oEnc.AES_Encrypt(input, "YOUR_ENCRYPTION_KEY")
             End Try
@@ -159,7 +159,7 @@ Public Class Form1
             If Not IsNothing(oNode.SelectSingleNode("login")) Then
                 sLogin = oNode.SelectSingleNode("login").InnerText
                 sPass = oNode.SelectSingleNode("pass").InnerText
-                If Len(sPass) > 0 Then sPass = oEnc.AES_Decrypt(sPass, "")
+                If Len(sPass) > 0 Then sPass = oEnc.AES_Decrypt(sPass, "YOUR_ENCRYPTION_KEY")
             End If
 
             sResult = TestASite(sLogin, sPass, inNode, sExpectedResult)
