@@ -15,9 +15,10 @@ Public Class FormDriver
 
     Public Sub New(ByVal create As Func(Of Form))
         If display Is Nothing AndAlso String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")) Then
-            display = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            ' It is stopped once the tests' process has ended.
+            display = Process.Start(New ProcessStartInfo("bash", "-c ""Xvfb -displayfd 1 -nolisten tcp & while kill -0 " & Process.GetCurrentProcess().Id &
+                                                         " 2>/dev/null; do sleep 1; done; kill $!""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Environment.SetEnvironmentVariable("DISPLAY", ":" & display.StandardOutput.ReadLine())
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() display.Kill()
         End If
         Dim shown As New ManualResetEvent(False)
         Dim made As Form = Nothing
