@@ -134,8 +134,8 @@ Public Class dbHtmlToPdf
 
                     outPDFDocument.WriteToFile(targetPdfPath)
                     outPDFDocument.Close()
-                    bCompleted = True
                     sendUpdate("OK")
+                    bCompleted = True
                 End If
             Catch ex As Exception
                 sFailed = ex.ToString
