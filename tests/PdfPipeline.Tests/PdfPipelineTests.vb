@@ -87,7 +87,9 @@ Public Class PdfPipelineTests
         Finally
             For Each d In Directory.GetDirectories("/proc")
                 Try
-                    If File.ReadAllText(Path.Combine(d, "cmdline")).Contains("PDFConsole.exe") Then Process.GetProcessById(CInt(Path.GetFileName(d))).Kill()
+                    ' The program itself, not xvfb-run, which then stops its display.
+                    Dim cmdline = File.ReadAllText(Path.Combine(d, "cmdline"))
+                    If cmdline.Contains("PDFConsole.exe") AndAlso Not cmdline.Contains("xvfb-run") Then Process.GetProcessById(CInt(Path.GetFileName(d))).Kill()
                 Catch ex As Exception
                 End Try
             Next
