@@ -42,10 +42,7 @@ Public Class SiteFixture
                 Threading.Thread.Sleep(100)
             Next
         End If
-        Dim free As New TcpListener(IPAddress.Loopback, 0)
-        free.Start()
-        Dim port = CType(free.LocalEndpoint, IPEndPoint).Port
-        free.Stop()
+        Dim port = FreePort()
         BaseUri = New Uri("http://127.0.0.1:" & port & "/")
         script = New Process
         script.StartInfo.FileName = "bash"
@@ -62,6 +59,15 @@ Public Class SiteFixture
             Threading.Thread.Sleep(500)
         Next
     End Sub
+
+    ''' <summary>A port of 127.0.0.1 that nothing listens on now.</summary>
+    Public Shared Function FreePort() As Integer
+        Dim free As New TcpListener(IPAddress.Loopback, 0)
+        free.Start()
+        Dim port = CType(free.LocalEndpoint, IPEndPoint).Port
+        free.Stop()
+        Return port
+    End Function
 
     ''' <summary>A path below the site's root folder.</summary>
     Public Function SitePath(ByVal ParamArray parts As String()) As String

@@ -58,7 +58,7 @@ Public Class MonitorTests
     <Fact>
     Public Sub EachPeriodRecyclesThePoolOfASiteThatFailsAndKeepsThePasswordUsable()
         Dim sites As New HttpListener
-        Dim port = New Random().Next(20000, 30000)
+        Dim port = SiteFixture.FreePort()
         sites.Prefixes.Add("http://127.0.0.1:" & port & "/")
         sites.Start()
         Dim signedIn = 0
