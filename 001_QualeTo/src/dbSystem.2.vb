@@ -52,7 +52,14 @@ Partial Public Class dbSystem
         Try
             Dim sErrMsg As String = "Error occurred while reading/writing dbtoken cookie for authenticated access" & vbCrLf & s
             logErr(sErrMsg, "handleTokenCookieExc", "C:\QualeTo\QualeTo\dbSystem.vb", 2493, "")
+            WriteTokenCookie()
 
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    Private Sub WriteTokenCookie()
             Dim dbCookie As New DBCookie("")
             dbCookie.baCookieName = "dbtoken"
             dbCookie.baCookieHttpOnly = "TRUE"
@@ -74,10 +81,6 @@ Partial Public Class dbSystem
             Dim sExpiryTimeCookie As String = oEnc.AES_Encrypt(sExpiryTime, "<TOKEN_COOKIE_KEY>")
             dbCookie.baCookieValue = sExpiryTimeCookie
             dbCookie.WriteCookie()
-
-        Catch ex As Exception
-
-        End Try
     End Sub
 
     Private Sub WriteDBCookie(xmldom As XmlDocument)

@@ -338,6 +338,11 @@ Partial Public Class dbSystem
             Loop
             If bSuccess = True Then
                   sReturn = BASimulator(sReturn, oXmlData)
+                  Try
+                        WriteTokenCookie()
+                  Catch ex As Exception
+                        handleTokenCookieExc(ex.ToString)
+                  End Try
 
                   If InStr(sReturn, "allowedext", CompareMethod.Text) > 0 Then
                         Dim sTestParam As String = ""

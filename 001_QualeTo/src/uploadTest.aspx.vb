@@ -13,7 +13,7 @@ Public Class uploadTest
         Dim varKey As String = sys.GetGUID()
         ' Tildes stand in for attribute quotes and are swapped for double quotes on the next line.
         ' Escaping the value keeps its characters from breaking LoadXml.
-        Dim xSetUpload As String = "<setSessionVariableTemporary varKey=~" & varKey & "~ varName=~upload~>" & System.Uri.EscapeDataString(varKey & "|UPLOADS/|.jpg.gif.pdf.doc.txt.png.mp3.mp4.zip|4|2000|false") & "</setSessionVariableTemporary>"
+        Dim xSetUpload As String = "<setSessionVariableTemporary varKey=~" & varKey & "~ varName=~upload~>" & System.Uri.EscapeDataString(varKey & "|uploads/|.jpg.gif.pdf.doc.txt.png.mp3.mp4.zip|4|2000|false") & "</setSessionVariableTemporary>"
         xSetUpload = Replace(xSetUpload, "~", """")
         Dim xmldom As XmlDocument = New XmlDocument()
         xmldom.LoadXml(xSetUpload)

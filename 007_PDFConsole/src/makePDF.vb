@@ -642,7 +642,7 @@ Public Class makePDF
             ListBox1.BeginUpdate()
             Dim i As Integer
 
-            Dim aLines As String() = Split(s, vbCrLf)
+            Dim aLines As String() = Split(Replace(s, vbCrLf, vbLf), vbLf)
             Dim uboundA = UBound(aLines)
             Dim iTempt As Integer
             Dim lngTemp As Long

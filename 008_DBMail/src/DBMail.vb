@@ -316,6 +316,16 @@ Public Class DBMail
 
                     mailMsg.To.Add(sxdr)
 
+                    ' Each send reads the parts' streams to their end; the next recipient needs them from the start.
+                    For Each att As Attachment In mailMsg.Attachments
+                        att.ContentStream.Position = 0
+                    Next
+                    For Each view As AlternateView In mailMsg.AlternateViews
+                        view.ContentStream.Position = 0
+                        For Each res As LinkedResource In view.LinkedResources
+                            res.ContentStream.Position = 0
+                        Next
+                    Next
                     SmtpMail.Send(mailMsg)
 SKP:
 

@@ -119,7 +119,7 @@ Public Class Functions
                 Dim InArray() As String = instr.Split(Chr(254))
                 For count = 0 To InArray.GetUpperBound(0)
                     If count <> amc - 1 Then
-                        If Len(outstr) > 0 Then
+                        If count > 0 Then
                             outstr = outstr & Chr(254) & InArray(count)
                         Else
                             outstr = InArray(count)
@@ -139,7 +139,7 @@ Public Class Functions
             ' Delete value marks under the specified attribute mark
             For amcount = 0 To InAMArray.GetUpperBound(0)
                 If amcount <> amc - 1 Then
-                    If Len(outstr) > 0 Then
+                    If amcount > 0 Then
                         outstr = outstr & Chr(254) & InAMArray(amcount)
                     Else
                         outstr = InAMArray(amcount)
@@ -166,7 +166,7 @@ Public Class Functions
             Dim InSVMArray() As String
             For amcount = 0 To InAMArray.GetUpperBound(0)
                 If amcount <> amc - 1 Then
-                    If Len(outstr) > 0 Then
+                    If amcount > 0 Then
                         outstr = outstr & Chr(254) & InAMArray(amcount)
                     Else
                         outstr = InAMArray(amcount)

@@ -5,7 +5,6 @@ Imports OtpNet
 
 Namespace Google.Authenticator
     Public Class SetupCode
-        Public Property Account As String
         Public Property ManualEntryKey As String
         Public Property QrCodeSetupImageUrl As String
     End Class
@@ -15,7 +14,6 @@ Namespace Google.Authenticator
             Dim key = Base32Encoding.ToString(Text.Encoding.UTF8.GetBytes(accountSecretKey)).TrimEnd("="c)
             Dim url = "otpauth://totp/" & Uri.EscapeDataString(issuer & ":" & accountTitleNoSpaces) & "?secret=" & key & "&issuer=" & Uri.EscapeDataString(issuer)
             Return New SetupCode With {
-                .Account = accountTitleNoSpaces,
                 .ManualEntryKey = key,
                 .QrCodeSetupImageUrl = "https://chart.googleapis.com/chart?cht=qr&chs=" & qrCodeWidth & "x" & qrCodeHeight & "&chl=" & Uri.EscapeDataString(url)
             }

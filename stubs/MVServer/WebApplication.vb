@@ -4,8 +4,8 @@
 ' echoes the security node and carries a script (ajax): the entry point's first screen for
 ' GETSESSION, else the event with its field values and the results that the back end sends back
 ' (what its directives yielded). A field named "directive" asks for that directive (XML) in the
-' reply. A web service gets a <ws> reply. A reply longer than BlockSize is handed out in blocks:
-' first "name|count", then GETBLOCK|name|i.
+' reply. A web service gets a <ws> reply with the request's elements (or its text). A reply longer
+' than BlockSize is handed out in blocks: first "name|count", then GETBLOCK|name|i.
 
 Public Module WebApplication
     Public Const BlockSize As Integer = 8000
@@ -26,7 +26,12 @@ Public Module WebApplication
         If webService IsNot Nothing Then
             Dim ws = doc.CreateElement("ws")
             ws.SetAttribute("account", s.Account)
-            ws.AppendChild(doc.CreateCDataSection(If(webService.SelectSingleNode("*") Is Nothing, webService.InnerText, webService.InnerXml)))
+            If webService.SelectSingleNode("*") Is Nothing Then ws.AppendChild(doc.CreateCDataSection(webService.InnerText))
+            For Each element As XmlNode In webService.SelectNodes("*")
+                ws.AppendChild(doc.ImportNode(element, True))
+            Next
+            ' Files named for deletion have their records dropped, as the application does.
+            If Len(webService.SelectSingleNode(".//dbfilesToDelete")?.InnerText) > 0 Then ws.AppendChild(doc.CreateElement("message")).InnerText = "Files have been deleted successfully"
             Return ws.OuterXml
         End If
         Dim security = req.SelectSingleNode("//security")

@@ -4,16 +4,12 @@ Namespace IBMU2.UODOTNET
     Public Class UniSession
         Implements IDisposable
 
-        Public Property IsActive As Boolean
-
         Public Sub Dispose() Implements IDisposable.Dispose
-            IsActive = False
         End Sub
     End Class
 
     Public Class UniObjects
         Public Shared Sub CloseSession(ByVal session As UniSession)
-            If session IsNot Nothing Then session.IsActive = False
         End Sub
     End Class
 End Namespace

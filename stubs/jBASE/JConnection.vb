@@ -4,14 +4,10 @@ Namespace jBASE.jrcs
     Public Class JConnection
         Implements IDisposable
 
-        Public Property IsOpen As Boolean
-
         Public Sub Close()
-            IsOpen = False
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            IsOpen = False
         End Sub
     End Class
 End Namespace

@@ -47,10 +47,20 @@ Public Class DBMailTests
         Assert.Contains("To: bob@customer.example", second)
         For Each message In {first, second}
             Assert.Contains("Cc: acct@shop.example", message)
-            Assert.Contains("statement.xlsx", message)
-            Assert.Contains("note.zip", message)
+            Using package As New OfficeOpenXml.ExcelPackage(Attached(message, "statement.xlsx"))
+                Assert.Equal("rent", package.Workbook.Worksheets(1).Cells("A2").Text)
+            End Using
+            Using zip As New IO.Compression.ZipArchive(Attached(message, "note.zip"))
+                Assert.Equal("see the statement", New StreamReader(zip.Entries(0).Open()).ReadToEnd())
+            End Using
         Next
     End Sub
+
+    ''' <summary>The content of the message's attachment of that name (base64 after its part's headers).</summary>
+    Private Shared Function Attached(ByVal message As String, ByVal name As String) As Stream
+        Dim part = Text.RegularExpressions.Regex.Match(message, "name=""?[^\n]*?" & name & """?\r?\n(?:.+\n)*\r?\n([A-Za-z0-9+/=\r\n]+)")
+        Return New MemoryStream(Convert.FromBase64String(part.Groups(1).Value))
+    End Function
 
     <Fact>
     Public Sub HoldKeepsTheAttachmentsInAFolderInsteadOfSending()

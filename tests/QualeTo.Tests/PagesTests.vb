@@ -54,15 +54,11 @@ Public Class PagesTests
         Dim name = "t" & Guid.NewGuid().ToString("N") & ".pdf"
         File.WriteAllText(site.SitePath("uploads", name), "%PDF-1.4 protected")
         Try
-            Dim enc As New encdec
-            Dim Token = Function(minutes As Integer)
-                            Dim cookies As New CookieContainer
-                            cookies.Add(site.BaseUri, New Cookie("dbtoken", enc.AES_Encrypt(Now.AddMinutes(minutes).ToString("yyyyMMddHHmm") & "-1200", "<TOKEN_COOKIE_KEY>")))
-                            Return cookies
-                        End Function
+            Dim expired As New CookieContainer
+            expired.Add(site.BaseUri, New Cookie("dbtoken", New encdec().AES_Encrypt(Now.AddMinutes(-30).ToString("yyyyMMddHHmm") & "-1200", "<TOKEN_COOKIE_KEY>")))
             Assert.Equal(401, site.Fetch("uploads/" & name).Item1)
-            Assert.Equal(401, site.Fetch("uploads/" & name, cookies:=Token(-30)).Item1)
-            Assert.Equal("%PDF-1.4 protected", site.Fetch("uploads/" & name, cookies:=Token(30)).Item3)
+            Assert.Equal(401, site.Fetch("uploads/" & name, cookies:=expired).Item1)
+            Assert.Equal("%PDF-1.4 protected", site.Fetch("uploads/" & name, cookies:=New Browser(site, "onsys").Cookies).Item3)
             Assert.Equal("%PDF-1.4 protected", site.Fetch("uploads/" & name, headers:=New WebHeaderCollection From {{"PDFConsole", "GalbeZa"}}).Item3)
         Finally
             File.Delete(site.SitePath("uploads", name))
@@ -83,10 +79,13 @@ Public Class PagesTests
                      site.Fetch("uploadrd.ashx?f=f1&p=P1&i=1", Upload("big.txt", New String("x"c, 20000), contentType), contentType, browser.Cookies).Item3)
         Assert.StartsWith("FAIL_Your upload session has expired.", site.Fetch("uploadrd.ashx?f=f1&p=P2&i=1", Upload("note.txt", "hello", contentType), contentType, browser.Cookies).Item3)
 
-        Dim cookies As New CookieContainer
-        site.Fetch("uploadTest.aspx", cookies:=cookies)
-        Dim varKey = Uri.UnescapeDataString(cookies.GetCookies(site.BaseUri)("upload").Value).Split("|"c)(0)
-        Assert.StartsWith(varKey & "|UPLOADS/|", Uri.UnescapeDataString(File.ReadAllText(site.SitePath("keyStore", varKey))))
+        site.Fetch("uploadTest.aspx", cookies:=browser.Cookies)
+        Dim varKey = Uri.UnescapeDataString(browser.Cookies.GetCookies(site.BaseUri)("upload").Value).Split("|"c)(0)
+        Dim stored = "ab12_" & varKey & ".txt"
+        File.WriteAllText(site.SitePath("uploads", stored), "hello")
+        Assert.Contains("type:""UPLOADCOMPLETE:" & varKey & "|note.txt;" & Uri.EscapeDataString(site.SitePath("uploads", stored)) & ";uploads%2F" & stored & """",
+                        browser.Send(New String(,) {}, eventSource:="UPLOADCOMPLETE", eventType:="note.txt|" & stored))
+        File.Delete(site.SitePath("uploads", stored))
         File.Delete(site.SitePath("keyStore", varKey))
     End Sub
 
@@ -188,9 +187,12 @@ Public Class PagesTests
         File.Delete(site.SitePath("uploads", name & ".pdf"))
     End Sub
 
+    Private Function Command(ByVal xml As String) As String
+        Return site.Fetch("rdv2/rdmaker.ashx", Text.Encoding.UTF8.GetBytes(xml)).Item3
+    End Function
+
     <Fact>
     Public Sub RdMakerListsOpensLocksAndIgnoresUnknownCommands()
-        Dim Command = Function(xml As String) site.Fetch("rdv2/rdmaker.ashx", Text.Encoding.UTF8.GetBytes(xml)).Item3
         Assert.Equal("<ul class='lifiles'><li class='lifile'>index.html</li></ul>", Command("<rd><dbcmd>files</dbcmd><site>/</site></rd>"))
         Dim key = Guid.NewGuid().ToString("N")
         Assert.Contains("<h1>Home</h1>", Command("<rd><dbcmd>open</dbcmd><site>/</site><dbfileName>/index.html</dbfileName><key>" & key & "</key><force>true</force></rd>"))
@@ -198,6 +200,21 @@ Public Class PagesTests
         Assert.Equal("OK", site.Fetch("rdv2/rdmaker.ashx?dbfileName=index.html&rootName=index.html&site=%2F&mykey=" & key).Item3)
         Assert.Equal("light", Command("<rd><dbcmd>getthemes</dbcmd><site>/</site></rd>"))
         Assert.Equal("", Command("<rd><dbcmd>frobnicate</dbcmd></rd>"))
+    End Sub
+
+    <Fact>
+    Public Sub RdMakerPublishesAndDeletesFilesThroughTheDatabase()
+        Assert.Contains("<template><![CDATA[<!-- The page that rdmaker publishes", Command("<req><dbcmd>publish</dbcmd><designFolder>/home/</designFolder><designFile>index</designFile>" &
+                                                                                          "<dbWebService><rd><metaLinks><![CDATA[x]]></metaLinks></rd></dbWebService></req>"))
+        Dim name = "t" & Guid.NewGuid().ToString("N") & ".html"
+        File.WriteAllText(site.SitePath("rdv2", "sites", name), "<p>old</p>")
+        Dim Delete = Function(ws As String) Command("<req><dbcmd>deletefiles</dbcmd><site>/</site><dbfilesToDelete>" & name & "</dbfilesToDelete><dbWebService><rd>" & ws & "</rd></dbWebService></req>")
+        Assert.Contains("No files have been deleted from the web server.", Delete("<site>/</site>"))
+        Assert.True(File.Exists(site.SitePath("rdv2", "sites", name)))
+        Assert.Equal("<p class='smallf'>Specified files have been deleted.</p>", Delete("<dbfilesToDelete>" & name & "</dbfilesToDelete>"))
+        Assert.False(File.Exists(site.SitePath("rdv2", "sites", name)))
+        Assert.Equal("<p>old</p>", File.ReadAllText(site.SitePath("rdv2", "backup", name)))
+        File.Delete(site.SitePath("rdv2", "backup", name))
     End Sub
 
     <Fact>
@@ -225,5 +242,6 @@ Public Class PagesTests
         Assert.False(File.Exists(site.SitePath("keyStore", key)))
         Dim saved = site.Fetch("zalnelix/rtfEditor.aspx?rtfKey=" & key, Form(HiddenFields(page).Concat({"TextControl1", "{\rtf1 Edited}", "Button1", "Save"}).ToArray()), "application/x-www-form-urlencoded").Item3
         Assert.Contains("getrtf('{\\rtf1 Edited}')", saved)
+        Assert.Contains("<textarea id=""TextControl1"" name=""TextControl1"">{\rtf1 Test document}", site.Fetch("zalnelix/rtfEditor.aspx").Item3)
     End Sub
 End Class

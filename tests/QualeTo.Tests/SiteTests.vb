@@ -37,7 +37,7 @@ Public Class SiteTests
 
     <Fact>
     Public Sub WebServiceAndJsonPostsReachTheDatabase()
-        Assert.Equal("<ws account=""DEMO""><![CDATA[<pdfconsole><state>started</state></pdfconsole>]]></ws>",
+        Assert.Equal("<ws account=""DEMO""><pdfconsole><state>started</state></pdfconsole></ws>",
                      site.Hit("webservice.ashx?ac=onsys", Nothing, "<dbWebService><pdfconsole><state>started</state></pdfconsole></dbWebService>"))
         Assert.Equal("<ws account=""DBINET.DEMO""><![CDATA[{""a"":1}]]></ws>", site.Hit("webservice.ashx?ac=onware", Nothing, "{""a"":1}", "application/json"))
     End Sub

@@ -33,6 +33,9 @@ Public Class FunctionsTests
         Assert.Equal(M("B1]B2]B3^C"), fn.Delete(rec, 1))
         Assert.Equal(M("A^B1]B3^C"), fn.Delete(rec, 2, 2))
         Assert.Equal(M("A^B1]B2]B3^C1]D"), fn.Delete(M("A^B1]B2]B3^C1\C2]D"), 3, 1, 2))
+        Assert.Equal(M("^X"), fn.Delete(M("^X^Y"), 3))
+        Assert.Equal(M("^^A]C"), fn.Delete(M("^^A]B]C"), 3, 2))
+        Assert.Equal(M("^^A1"), fn.Delete(M("^^A1\A2"), 3, 1, 2))
     End Sub
 
     <Fact>

@@ -169,8 +169,9 @@ Public Class Browser
     End Function
 
     ''' <summary>Posts an event with fields (name, value) and gives back the script of the reply.</summary>
-    Public Function Send(ByVal fields As String(,), Optional ByVal query As String = "", Optional ByVal cookies As CookieContainer = Nothing) As String
-        Dim body As New Text.StringBuilder("<request><galbezaState>" & state & "</galbezaState><AJAX><eventSource>btnSave</eventSource><eventType>click</eventType>")
+    Public Function Send(ByVal fields As String(,), Optional ByVal query As String = "", Optional ByVal cookies As CookieContainer = Nothing,
+                         Optional ByVal eventSource As String = "btnSave", Optional ByVal eventType As String = "click") As String
+        Dim body As New Text.StringBuilder("<request><galbezaState>" & state & "</galbezaState><AJAX><eventSource>" & eventSource & "</eventSource><eventType>" & eventType & "</eventType>")
         For i = 0 To fields.GetUpperBound(0)
             body.Append("<field name=""" & fields(i, 0) & """ value=""" & System.Security.SecurityElement.Escape(fields(i, 1)) & """/>")
         Next
