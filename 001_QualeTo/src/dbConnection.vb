@@ -88,7 +88,7 @@ Public Class dbConnection
 
     Public Function howLongHasItBeenSec() As Long
         Dim nowDate As Date = hitEntry
-        If DateDiff(DateInterval.Second, hitEntry, hitExit) >= 0 Then
+        If hitExit >= hitEntry Then
             Return 0
         End If
 

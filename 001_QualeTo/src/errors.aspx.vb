@@ -62,8 +62,12 @@ Public Class httperror
             Response.StatusCode = 404
             Response.End()
         End If
+        ' The back end hands over the error's number and, in base64, the URL to try again.
+        If Len(Request.QueryString("dbqsfval")) > 0 Then sdetail = "Please report this number to your system administrator:" & Server.HtmlEncode(Request.QueryString("dbqsfval"))
+        Dim sRetryUrl As String = Request.ApplicationPath
+        If Len(Request.QueryString("dbqsuval")) > 0 Then sRetryUrl = Server.HtmlEncode(System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Replace(Request.QueryString("dbqsuval"), " ", "+"))))
         disp.InnerHtml = sMessage & "<br />" & sdetail
-        website.InnerHtml = "Please click <a href='" & Request.ApplicationPath & "'>here</a> to try again."
+        website.InnerHtml = "Please click <a href='" & sRetryUrl & "'>here</a> to try again."
 
     End Sub
     Private Function checkIf404(ByVal myOriginalUrl) As Boolean

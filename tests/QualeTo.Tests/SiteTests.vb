@@ -45,9 +45,12 @@ Public Class SiteTests
     <Fact>
     Public Sub UnknownEntryPointAndStoppedDatabaseGiveTheErrorPageAndALog()
         Dim debugDir = Path.Combine(site.Root, "001_QualeTo", "src", "debug")
-        Dim logs = Directory.GetFiles(debugDir).Length
-        Assert.Contains("An error occured.", site.Hit("calmezo.aspx?ac=nosuch", New CookieContainer))
-        Assert.True(Directory.GetFiles(debugDir).Length > logs)
+        Dim page = site.Hit("calmezo.aspx?ac=nosuch", New CookieContainer)
+        Assert.Contains("An error occured.", page)
+        Dim number = Text.RegularExpressions.Regex.Match(page, "Please report this number to your system administrator:(\w+)<")
+        Assert.True(number.Success)
+        Assert.Single(Directory.GetFiles(debugDir, "*_" & number.Groups(1).Value & ".txt"))
+        Assert.Contains("<a href='" & New Uri(site.BaseUri, "calmezo.aspx?ac=nosuch").AbsoluteUri & "'>here</a>", page)
 
         ' A database on a port where nothing listens.
         Dim configFile = Path.Combine(site.Root, "001_QualeTo", "src", "admin", "db.config")
@@ -56,11 +59,28 @@ Public Class SiteTests
             File.WriteAllText(configFile, config.Replace("</connectionSpecs>", "<connectionSpec type=""ONSYS"" host=""localhost"" port=""1"" /></connectionSpecs>").
                 Replace("</dbconfig>", "<entryPoint qcode=""stopped""><loginHost>localhost</loginHost><loginHostType>ONSYS</loginHostType><loginAccount>DEMO</loginAccount>" &
                         "<loginUser>demo</loginUser><loginPassword>demo</loginPassword></entryPoint></dbconfig>"))
-            logs = Directory.GetFiles(debugDir).Length
+            Dim logs = Directory.GetFiles(debugDir).Length
             Assert.Contains("An error occured.", site.Hit("calmezo.aspx?ac=stopped", New CookieContainer))
             Assert.True(Directory.GetFiles(debugDir).Length > logs)
         Finally
             File.WriteAllText(configFile, config)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub PooledChannelsOfFailedHitsAreTakenBackAfterTheTimeout()
+        ' The stand-in sends a JSON post back; "x|y" gives a reply of 39 characters, which the back end
+        ' takes for a block handle ("name|count") and fails to read, so that hit leaves its channel busy.
+        Dim Post = Function(json As String) site.Hit("webservice.ashx?ac=onsys", Nothing, json, "application/json")
+        Dim answer = "<ws account=""DEMO""><![CDATA[{""a"":1}]]></ws>"
+        For Each channel In {1, 2}
+            Assert.Equal(answer, Post("{""a"":1}"))
+            Assert.StartsWith("showErrorPage(500", Post("x|y"))
+        Next
+        Dim failed = Now
+        Do While Post("{""a"":1}") <> answer
+            Assert.True(Now < failed.AddSeconds(60), "The pooled channels are still busy.")
+            Threading.Thread.Sleep(1000)
+        Loop
     End Sub
 End Class
