@@ -15,8 +15,9 @@ Public Class FormDriver
 
     Public Sub New(ByVal create As Func(Of Form))
         If display Is Nothing AndAlso String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")) Then
-            ' It is stopped once the tests' process has ended.
-            display = Process.Start(New ProcessStartInfo("bash", "-c ""Xvfb -displayfd 1 -nolisten tcp & while kill -0 " & Process.GetCurrentProcess().Id &
+            ' It is stopped once the tests' process has ended. Its number comes from the process's, since an
+            ' Xvfb that is stopping removes the socket of a new one that took its number.
+            display = Process.Start(New ProcessStartInfo("bash", "-c ""Xvfb :" & 1000 + Process.GetCurrentProcess().Id Mod 50000 & " -displayfd 1 -nolisten tcp & while kill -0 " & Process.GetCurrentProcess().Id &
                                                          " 2>/dev/null; do sleep 1; done; kill $!""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Environment.SetEnvironmentVariable("DISPLAY", ":" & display.StandardOutput.ReadLine())
         End If

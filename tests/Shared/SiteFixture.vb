@@ -8,7 +8,8 @@ Imports Xunit
 ''' Starts the site with 001_QualeTo/start-site.sh on a free port of 127.0.0.1 and stops it at the
 ''' end. The stand-in database is started first unless it already runs, and left running, since
 ''' other test projects may be using it. One test project at a time has the site: the others wait
-''' for its lock file.
+''' for its lock, port 8648 of 127.0.0.1, on which one process only can listen (Mono keeps no lock
+''' on a file from other processes).
 ''' </summary>
 Public Class SiteFixture
     Implements IDisposable
@@ -16,14 +17,14 @@ Public Class SiteFixture
     Public ReadOnly Root As String
     Public ReadOnly BaseUri As Uri
     Private ReadOnly script As Process
-    Private ReadOnly siteLock As FileStream
+    Private ReadOnly siteLock As New TcpListener(IPAddress.Loopback, 8648)
 
     Public Sub New()
         For i = 1 To 1200
             Try
-                siteLock = New FileStream(Path.Combine(Path.GetTempPath(), "backend-site-tests.lock"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+                siteLock.Start()
                 Exit For
-            Catch ex As IOException
+            Catch ex As SocketException
                 Threading.Thread.Sleep(500)
             End Try
         Next
@@ -134,7 +135,7 @@ Public Class SiteFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         Process.Start("kill", "-TERM " & script.Id).WaitForExit()
         script.WaitForExit(10000)
-        siteLock.Dispose()
+        siteLock.Stop()
     End Sub
 End Class
 
