@@ -289,6 +289,14 @@ Partial Public Class dbSystem
             Dim poolIP
             poolType = oApp("cons")(selectedKey).loginHostType
             poolIP = oApp("cons")(selectedKey).loginHost
+            CloseConnection(selectedKey, poolType)
+            oApp("cons").Remove(selectedKey)
+            selectedKey = InitChannel(poolType, poolIP)
+            Return selectedKey
+      End Function
+
+      ''' <summary>Closes the connection of a channel of Application("cons"), by its database type.</summary>
+      Private Sub CloseConnection(ByVal selectedKey As String, ByVal poolType As String)
             Select Case poolType
                   Case "UNIVERSE"
                         CloseUniObjects(selectedKey)
@@ -305,10 +313,7 @@ Partial Public Class dbSystem
                   Case "QM"
                         CloseQMConnection(selectedKey)
             End Select
-            oApp("cons").Remove(selectedKey)
-            selectedKey = InitChannel(poolType, poolIP)
-            Return selectedKey
-      End Function
+      End Sub
 
 
       Private Function GetBAData(ByVal oXmlData As XmlDocument) As String

@@ -100,20 +100,7 @@ Partial Public Class dbSystem
     Private Sub AttemptClose(ByVal hit As dbHIT)
         If oApp("cons") Is Nothing Then Exit Sub
         For Each oCon As dbConnection In oApp("cons")
-            If IsNothing(hit) OrElse oCon.appKey = hit.connectionID Then
-                Select Case oCon.loginHostType
-                    Case "ONSYS"
-                        CloseONSYSConnection(oCon.appKey)
-                    Case "ONWARE"
-                        CloseOnwareConnection(oCon.appKey)
-                    Case "D3"
-                        CloseD3Connection(oCon.appKey)
-                    Case "UNIVERSE", "UNIDATA"
-                        CloseUniObjects(oCon.appKey)
-                    Case "JBASE"
-                        CloseJBASEConnection(oCon.appKey)
-                End Select
-            End If
+            If IsNothing(hit) OrElse oCon.appKey = hit.connectionID Then CloseConnection(oCon.appKey, oCon.loginHostType)
         Next
     End Sub
 
