@@ -149,8 +149,10 @@ Public Class DBCookie
         Dim allCookies As String() = Current.Request.Cookies.AllKeys
         Dim cookie As String
 
+        ' Each is expired with the path and domain that WriteCookie gives it.
         For Each cookie In allCookies
-            Current.Response.Cookies(cookie).Expires = DateTime.Now.AddDays(-1)
+            baCookieName = cookie
+            DeleteCookie()
         Next
     End Sub
 

@@ -446,7 +446,8 @@ Public Class dbRestHandler
     Implements IHttpHandler
 
     Public Sub ProcessRequest(context As HttpContext) Implements IHttpHandler.ProcessRequest
-        context.Response.Headers.Add("content-type", "text;charset=UTF-8")
+        context.Response.ContentType = "text/plain"
+        context.Response.Headers.Add("X-Content-Type-Options", "nosniff")
         Dim sr As New System.IO.StreamReader(context.Request.InputStream, System.Text.Encoding.UTF8)
         Dim bodyText As String = sr.ReadToEnd()
         context.Response.Write("Result Data: " & bodyText)

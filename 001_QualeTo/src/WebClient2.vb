@@ -1,7 +1,8 @@
 Imports System.Net
 
 ''' <summary>
-''' A WebClient that gives each request a timeout and client certificates, and keeps the HTTP
+''' A WebClient that gives each request a timeout, client certificates and its own server
+''' certificate check (when one is set), and keeps the HTTP
 ''' status code of the last response, also when the request ends in a WebException.
 ''' </summary>
 Public Class WebClient2
@@ -10,11 +11,13 @@ Public Class WebClient2
     Public dbTimeoutMsec As Long = 100000
     Public StatusCode As Integer = 0
     Public ReadOnly ClientCertificates As New System.Security.Cryptography.X509Certificates.X509CertificateCollection
+    Public ServerCertificateValidationCallback As System.Net.Security.RemoteCertificateValidationCallback
 
     Protected Overrides Function GetWebRequest(ByVal address As Uri) As WebRequest
         Dim request As WebRequest = MyBase.GetWebRequest(address)
         request.Timeout = CInt(dbTimeoutMsec)
         If TypeOf request Is HttpWebRequest Then CType(request, HttpWebRequest).ClientCertificates.AddRange(ClientCertificates)
+        If TypeOf request Is HttpWebRequest And ServerCertificateValidationCallback IsNot Nothing Then CType(request, HttpWebRequest).ServerCertificateValidationCallback = ServerCertificateValidationCallback
         Return request
     End Function
 

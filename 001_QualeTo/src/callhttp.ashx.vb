@@ -9,6 +9,10 @@ Public Class callhttp
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim webClient As New WebClient2
+        If Not fromDatabase(context) Then
+            context.Response.StatusCode = 403
+            Exit Sub
+        End If
 
         'Limit Microsoft cryptogrpahic service provider provider (CPS) may be conducted via the earlier versions of the transport layer security (TLS) protocol in .NET framework
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
@@ -43,6 +47,8 @@ Public Class callhttp
                    Not LCase(c) = "content-length" And _
                    Not LCase(c) = "host" And _
                    Not LCase(c) = "connection" And _
+                   Not LCase(c) = "clientcert" And _
+                   Not LCase(c) = "clientcertpass" And _
                    InStr(LCase(c), "dddx-") = 0 Then
 
                 qqq(c & "=" & safeLogValue(c, context.Request.Headers.Item(c)), context)
@@ -81,13 +87,14 @@ Public Class callhttp
                 System.Net.ServicePointManager.Expect100Continue = CBool([cbool])
                 webClient.Headers.Remove(c)
             End If
-            If c = "clientcert" Then 'add this to the Request direct
+            If LCase(c) = "clientcert" Then 'add this to the Request direct
                 qqq("clientcert=" & context.Request.Headers.Item(c), context)
                 qqq("clientcertPass=" & safeLogValue("clientcertPass", context.Request.Headers.Item("clientcertPass")), context)
                 Dim certPath As String = context.Server.MapPath("CertificatesDB/" & context.Request.Headers.Item(c))
                 qqq("certPath=" & certPath, context)
 
                 Try
+                    If Not (New dbUtils).isInFolder(context.Server.MapPath("CertificatesDB"), certPath) Then Throw New FileNotFoundException("Certificate not found")
                     Dim objCertificate As X509Certificates.X509Certificate = _
                     New X509Certificates.X509Certificate(certPath, context.Request.Headers.Item("clientcertPass"))
                     webClient.ClientCertificates.Add(objCertificate)
@@ -154,6 +161,19 @@ Public Class callhttp
         qqq("RETURNED:" & data, context)
         context.Response.Write(data)
     End Sub
+    ''' <summary>Only this machine and the database servers of db.config relay through here.</summary>
+    Private Function fromDatabase(context As HttpContext) As Boolean
+        If context.Request.IsLocal Then Return True
+        Dim oConfig As New dbConfig
+        oConfig.CacheConfig()
+        For Each host As System.Xml.XmlNode In CType(context.Application("configXML"), System.Xml.XmlDocument).SelectNodes("//connectionSpec/@host")
+            Try
+                If Array.IndexOf(System.Net.Dns.GetHostAddresses(host.Value), System.Net.IPAddress.Parse(context.Request.UserHostAddress)) >= 0 Then Return True
+            Catch ex As Exception
+            End Try
+        Next
+        Return False
+    End Function
     Friend Function convertToBase64(ByVal s As String) As String
         Dim bytes() As Byte = Encoding.UTF8.GetBytes(s)
         Dim base64String As String = Convert.ToBase64String(bytes)

@@ -21,8 +21,8 @@ Public Class checkAuth
     End Sub
     Private Function testAuth(context As HttpContext) As Boolean
         Try
-            If context.Request.Headers.Get("PDFConsole") = "GalbeZa" Then
-                Return True 'call when needed from Apache
+            If context.Request.Headers.Get("PDFConsole") = "GalbeZa" And context.Request.IsLocal Then
+                Return True 'call when needed from the PDF maker on this machine
             End If
         Catch ex As Exception
         End Try
@@ -33,7 +33,7 @@ Public Class checkAuth
             If Len(cookieVal) = 0 Then
                 Return False
             End If
-            Dim sauthkey As String = "<TOKEN_COOKIE_KEY>"
+            Dim sauthkey As String = (New dbConfig).Setup("tokenCookieKey")
             Dim sFullToken As String = oEnc.AES_Decrypt(cookieVal, sauthkey)
             Dim token_year As String = Mid(sFullToken, 1, 4)
             Dim token_month As String = Mid(sFullToken, 5, 2)

@@ -77,7 +77,11 @@ Public Class dbConfig
         If Not IsNothing(xnChildFound) Then
             xnChildFound.InnerText = sValue
             Dim spath As String = Current.Server.MapPath("~/admin/db.config")
-            appConfig.Save(spath)
+            If System.IO.File.Exists(spath) Then
+                appConfig.Save(spath)
+            Else
+                System.IO.File.WriteAllText(Current.Server.MapPath("~/admin/dbEnc.config"), (New encdec).AES_Encrypt(appConfig.OuterXml, GetGlobalKey))
+            End If
             CacheConfig()
             SetValue = xnChildFound.InnerText
 

@@ -56,7 +56,8 @@ Public Class dbHIT
 
     ''' <summary>
     ''' Writes a &lt;d&gt; root with one element per field, each value in CDATA, e.g.
-    ''' &lt;d&gt;&lt;userIP&gt;&lt;![CDATA[]]&gt;&lt;/userIP&gt;...&lt;/d&gt;.
+    ''' &lt;d&gt;&lt;userIP&gt;&lt;![CDATA[]]&gt;&lt;/userIP&gt;...&lt;/d&gt;. A "]]&gt;" in a value is split
+    ''' over two CDATA sections.
     ''' </summary>
     Public Overrides Function ToString() As String
         Dim strHIT As New StringBuilder
@@ -66,7 +67,7 @@ Public Class dbHIT
             strHIT.Append("<")
             strHIT.Append(f.Name)
             strHIT.Append("><![CDATA[")
-            strHIT.Append(f.GetValue(Me).ToString)
+            strHIT.Append(Replace(f.GetValue(Me).ToString, "]]>", "]]]]><![CDATA[>"))
             strHIT.Append("]]></")
             strHIT.Append(f.Name)
             strHIT.Append(">")
@@ -78,10 +79,9 @@ Public Class dbHIT
     Public Sub FromXML(inxml As XmlDocument)
         Dim f As FieldInfo
         For Each f In Me.GetType.GetFields(BindingFlags.Instance Or BindingFlags.Public)
-            ' Every public field must appear as an element with a child node. A missing element,
-            ' or an empty <x/>, leaves FirstChild as Nothing and throws. "//" takes the first
-            ' match at any depth.
-            f.SetValue(Me, inxml.SelectSingleNode("//" & f.Name).FirstChild.InnerText)
+            ' Every public field must appear as an element; a missing one throws. Its text is
+            ' that of all its CDATA sections. "//" takes the first match at any depth.
+            f.SetValue(Me, inxml.SelectSingleNode("//" & f.Name).InnerText)
         Next
 
     End Sub

@@ -95,8 +95,8 @@ Public Class dbHtmlParser
         DBCookie.baCookieExpiresDays = "0"
         DBCookie.baCookieExpiresHours = "0"
         DBCookie.baCookieExpiresMinutes = 30
-        ' Whatever reads this cookie must decrypt it with the same key string.
-        Dim encCookie As String = encdec.AES_Encrypt(inxml, "YOUR_UPLOAD_COOKIE_KEY")
+        ' Whatever reads this cookie must decrypt it with the same key, db.config's uploadCookieKey.
+        Dim encCookie As String = encdec.AES_Encrypt(inxml, (New dbConfig).Setup("uploadCookieKey"))
         DBCookie.baCookieValue = encCookie
         DBCookie.WriteCookie()
     End Sub

@@ -13,6 +13,8 @@ Public Class dbIntrusionDetector
     Private measurePeriodSeconds As Integer = 20   '''Time in seconds that if passed, resets to 0
     Private maxErrorCount = 9
     Private myOriginalUrl As String = ""
+    ''' <summary>Taken by every request that reads or changes the shared ipList.</summary>
+    Private Shared ReadOnly ipListLock As New Object
     Public Function getUrl()
         Return getUrlNoQString(HttpContext.Current.Request.RawUrl)
     End Function
@@ -32,16 +34,18 @@ Public Class dbIntrusionDetector
             Dim ipsToRemove As New List(Of String)
             Dim lastHitTime As Long
             Dim s As String
-            For Each s In ipList.Keys
-                lastHitTime = DateDiff(DateInterval.Second, ipList(s).lastHitTime, Now())
-                If lastHitTime > 300 Then ipsToRemove.Add(s)
-            Next
-            Dim tr As String
-            ' Keys are collected first because removing from a Dictionary while enumerating its
-            ' keys throws.
-            For Each tr In ipsToRemove
-                ipList.Remove(tr)
-            Next
+            SyncLock ipListLock
+                For Each s In ipList.Keys
+                    lastHitTime = DateDiff(DateInterval.Second, ipList(s).lastHitTime, Now())
+                    If lastHitTime > 300 Then ipsToRemove.Add(s)
+                Next
+                Dim tr As String
+                ' Keys are collected first because removing from a Dictionary while enumerating its
+                ' keys throws.
+                For Each tr In ipsToRemove
+                    ipList.Remove(tr)
+                Next
+            End SyncLock
         End If
     End Sub
     Public Sub logIntrusion()
@@ -57,38 +61,40 @@ Public Class dbIntrusionDetector
             If sRight = ".css" Or sRight = ".png" Or sRight = ".gif" Or sRight = ".jpg" Then Exit Sub
             Dim ip As String = dbSystem.GetIPAddress()
             page = HttpContext.Current.Application
-            If HttpContext.Current.Application("ipList") Is Nothing Then page("ipList") = New Dictionary(Of String, dbIPBlock)()
-            If page("ipList").ContainsKey(ip) Then
-                Dim ipblock As dbIPBlock = page("ipList")(ip)
-                ipblock.lastHitTime = Now()
-                ' A blocked entry only has its last hit time refreshed, and it stays blocked until
-                ' removeIP drops it.
-                If Not ipblock.blocked Then
-                    ipblock.hitCount = ipblock.hitCount + 1
-                    Dim measureTime As Long = DateDiff( DateInterval.Second, ipblock.firstHitTime, Now())
-                    If measureTime < measurePeriodSeconds And ipblock.hitCount > maxErrorCount Then
-                        ipblock.blocked = True
-                        '''''Start blocking
-                        zendaLinBlocker(ip, myOriginalUrl)
-                    Else
-                        ' Once the window has passed, the entry is dropped, so the next hit starts
-                        ' a fresh count at 1.
-                        If measureTime >= measurePeriodSeconds Then
-                            page("ipList").Remove(ip)
+            SyncLock ipListLock
+                If HttpContext.Current.Application("ipList") Is Nothing Then page("ipList") = New Dictionary(Of String, dbIPBlock)()
+                If page("ipList").ContainsKey(ip) Then
+                    Dim ipblock As dbIPBlock = page("ipList")(ip)
+                    ipblock.lastHitTime = Now()
+                    ' A blocked entry only has its last hit time refreshed, and it stays blocked until
+                    ' removeIP drops it.
+                    If Not ipblock.blocked Then
+                        ipblock.hitCount = ipblock.hitCount + 1
+                        Dim measureTime As Long = DateDiff( DateInterval.Second, ipblock.firstHitTime, Now())
+                        If measureTime < measurePeriodSeconds And ipblock.hitCount > maxErrorCount Then
+                            ipblock.blocked = True
+                            '''''Start blocking
+                            zendaLinBlocker(ip, myOriginalUrl)
+                        Else
+                            ' Once the window has passed, the entry is dropped, so the next hit starts
+                            ' a fresh count at 1.
+                            If measureTime >= measurePeriodSeconds Then
+                                page("ipList").Remove(ip)
+                            End If
                         End If
+                    Else
+                        '''''Block this IP .....
                     End If
                 Else
-                    '''''Block this IP .....
+                    '''''New Entry
+                    Dim ipb As New dbIPBlock
+                    ipb.firstHitTime = Now()
+                    ipb.lastHitTime = Now()
+                    ipb.blocked = False
+                    ipb.hitCount = 1
+                    page("ipList").Add(ip, ipb)
                 End If
-            Else
-                '''''New Entry
-                Dim ipb As New dbIPBlock
-                ipb.firstHitTime = Now()
-                ipb.lastHitTime = Now()
-                ipb.blocked = False
-                ipb.hitCount = 1
-                page("ipList").Add(ip, ipb)
-            End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub

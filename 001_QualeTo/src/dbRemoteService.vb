@@ -34,7 +34,7 @@ Public Class dbRemoteService
 
         If wcIgnoreSSLErrors = "yes" Then
             '-- Ignore any errors that may be on the SSL certificate
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(Function(sender As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) True)
+            wc.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(Function(sender As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) True)
         End If
 
         If Len(wcProxyUrl) > 0 And wcProxyPort > 0 Then

@@ -4,9 +4,9 @@ Public Class dbSecure
         Dim sTokenValueX As String
         Dim bReturn As Boolean = False
         Try
-            ' An exception during the lookup counts as a failed check and never as a pass.
+            ' An exception during the lookup, or a token with no value set, counts as a failed check and never as a pass.
             sTokenValueX = dbaseConfig.Setup(sTokenName, "")
-            If sTokenValueX = sTokenValue Then
+            If sTokenValueX = sTokenValue And Len(sTokenValueX) > 0 Then
                 bReturn = True
             Else
                 bReturn = False

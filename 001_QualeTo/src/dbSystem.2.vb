@@ -78,7 +78,7 @@ Partial Public Class dbSystem
             Dim iMIN As String = sTime.Substring(14, 2)
 
             Dim sExpiryTime As String = sHH & sMM & sSS & sDay & iMIN & "-1200"
-            Dim sExpiryTimeCookie As String = oEnc.AES_Encrypt(sExpiryTime, "<TOKEN_COOKIE_KEY>")
+            Dim sExpiryTimeCookie As String = oEnc.AES_Encrypt(sExpiryTime, (New dbConfig).Setup("tokenCookieKey"))
             dbCookie.baCookieValue = sExpiryTimeCookie
             dbCookie.WriteCookie()
     End Sub

@@ -144,7 +144,7 @@ Partial Public Class dbSystem
         Dim errName As String = Left(GetGUID, 6) 'this will be the name of the file used for this error
         Dim errID As String = ""
         If Not IsNothing(oHit) Then
-            errID = oHit.loginDisplay & "_" & oHit.logon & "_" & getNormalisedText(oHit.loginAccount, 12) & "_" & rspUUID & "_" & errName
+            errID = getNormalisedText(oHit.loginDisplay) & "_" & getNormalisedText(oHit.logon) & "_" & getNormalisedText(oHit.loginAccount, 12) & "_" & rspUUID & "_" & errName
 
         Else
             errID = rspUUID & "_" & errName
@@ -500,7 +500,7 @@ fail:
             Case "getVariable"
                 Dim vName As String = oXmlData.SelectSingleNode("//eventType").InnerText
                 Dim vValue As String = oHit.getVariable(vName)
-                sOutData = "<screenData><return></return><error></error><ajax><![CDATA[setWebReturn('" & vValue & "');   ]]></ajax></screenData>"
+                sOutData = "<screenData><return></return><error></error><ajax><![CDATA[setWebReturn('" & HttpUtility.JavaScriptStringEncode(vValue) & "');   ]]></ajax></screenData>"
 
 
             Case "UPLOADCOMPLETE"

@@ -89,6 +89,7 @@ Partial Public Class dbSystem
       If poolingType = "db" Then
             HttpContext.Current.Trace.Warn("LOCK START - GETTING CHANNEL")
             dbLock(oApp)
+            Try
             Dim oConfig As New dbConfig
             oConfig.CacheConfig()
             If Not oApp("started") Then
@@ -154,6 +155,11 @@ Partial Public Class dbSystem
                         HttpContext.Current.Trace.Warn("LOCK END: GOT A CHANNEL" & sKey)
                   End If
             End If
+            Catch ex As Exception
+                  ' Whatever fails while the lock is held releases it, so later requests are not blocked.
+                  dbUnlock(oApp)
+                  Throw
+            End Try
       Else
             AttemptClose(oHit)
       End If

@@ -299,12 +299,17 @@ Partial Public Class dbSystem
 
         Else
 
-            CloseONSYS(oONSYS)
+            ' A dead pooled connection leaves its slot, so a later request opens a new one.
+            If poolingType = "db" Then
+                CloseONSYSConnection(selectedKey)
+            Else
+                CloseONSYS(oONSYS)
+            End If
             dbExceptionThrow(DATACOMPErrors.CONNECTION_OTHER, "ONSYS Connection Error: isConnected=" & connectedResult & " .... CaldeVel.connDatabase.open() return value:" & retVal)
 
         End If
 
-        args(0) = sXmlData
+        args(0) = ccc
         args(1) = ""
 
         Try

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Helpers of the sign-in pages.
+''' Helpers of the site's pages.
 ''' </summary>
 Public Class dbUtils
 
@@ -10,6 +10,12 @@ Public Class dbUtils
 
     Public Function GetGUID() As String
         Return Replace(Guid.NewGuid.ToString(), "-", "")
+    End Function
+
+    ''' <summary>Whether a file's path stays inside a folder, once its ".." and "\" are resolved.</summary>
+    Public Function isInFolder(ByVal folder As String, ByVal filePath As String) As Boolean
+        Dim sep As Char = IO.Path.DirectorySeparatorChar
+        Return IO.Path.GetFullPath(Replace(filePath, "\", sep)).StartsWith(IO.Path.GetFullPath(Replace(folder, "\", sep)).TrimEnd(sep) & sep)
     End Function
 
 End Class

@@ -66,7 +66,7 @@ Public Class httperror
         If Len(Request.QueryString("dbqsfval")) > 0 Then sdetail = "Please report this number to your system administrator:" & Server.HtmlEncode(Request.QueryString("dbqsfval"))
         Dim sRetryUrl As String = Request.ApplicationPath
         If Len(Request.QueryString("dbqsuval")) > 0 Then sRetryUrl = Server.HtmlEncode(System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Replace(Request.QueryString("dbqsuval"), " ", "+"))))
-        disp.InnerHtml = sMessage & "<br />" & sdetail
+        disp.InnerHtml = Server.HtmlEncode(sMessage) & "<br />" & sdetail
         website.InnerHtml = "Please click <a href='" & sRetryUrl & "'>here</a> to try again."
 
     End Sub

@@ -96,7 +96,7 @@ Public Class isready : Implements System.Web.IHttpHandler
                 sreturn = "98/100/1000"
             End Try
         End If
-        If sreturn = "FAILED" Or sreturn = "OK" Then
+        If (sreturn = "FAILED" Or sreturn = "OK") And LCase(Path.GetExtension(sfileName)) = ".progress" Then
             RobustDeleteFile(sfileName)
         End If
         Return sreturn

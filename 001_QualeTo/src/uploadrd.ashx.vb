@@ -53,12 +53,12 @@ Public Class uploadrd
             cinput = context.Request.QueryString("i")
             Dim xx As String = dbx.ReadCookie("dbx" & dbxpage)
             If Len(xx) = 0 Then
-                context.Response.Write("FAIL_Your upload session has expired.  Please reload this page and try again. Tech note:" & "dbx" & dbxpage)
+                context.Response.Write("FAIL_Your upload session has expired.  Please reload this page and try again. Tech note:" & "dbx" & HttpUtility.HtmlEncode(dbxpage))
                 Exit Sub
             End If
             Dim ctr As New encdec
 
-            Dim tastateu As String = ctr.AES_Decrypt(xx, "YOUR_UPLOAD_COOKIE_KEY")
+            Dim tastateu As String = ctr.AES_Decrypt(xx, (New dbConfig).Setup("uploadCookieKey"))
             Dim ctrlXml = New XmlDocument
             ctrlXml.LoadXml(tastateu)
 

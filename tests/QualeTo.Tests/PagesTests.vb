@@ -122,6 +122,9 @@ Public Class PagesTests
     Public Sub CallHttpRelaysToTheFinalUrl()
         Dim headers As New WebHeaderCollection From {{"finalurl", New Uri(site.BaseUri, "dbresthandler.ashx").AbsoluteUri}}
         Assert.Equal("Result Data: ping", site.Fetch("callhttp.ashx", Text.Encoding.UTF8.GetBytes("ping"), "text/plain", headers:=headers).Item3)
+        Assert.StartsWith("text/plain", site.Fetch("dbresthandler.ashx", Text.Encoding.UTF8.GetBytes("<b>ping</b>"), "text/plain").Item2("Content-Type"))
+        headers.Add("clientcert", "../admin/db.config")
+        Assert.Equal("Certificate not found", site.Fetch("callhttp.ashx", Text.Encoding.UTF8.GetBytes("ping"), "text/plain", headers:=headers).Item3)
         Assert.Contains("Result Data: DBRest Testing...", WebUtility.HtmlDecode(site.Fetch("DBRestPage.aspx").Item3))
     End Sub
 
@@ -131,6 +134,14 @@ Public Class PagesTests
             "<message msgid=""m1""><messageBody>Hello</messageBody><subject>Hi</subject><phones><phone>+61400000000</phone><phone>+61400000001</phone></phones></message></sms>")).Item3
         Assert.Equal(2, Regex.Matches(reply, "<phoneStatus><phone>\+6140000000\d</phone><msgid>m1</msgid><httpStatus>TestStatus</httpStatus>").Count)
         Assert.Contains("Failed security token check", site.Fetch("dbsms.ashx", Text.Encoding.UTF8.GetBytes("<sms><webServiceKey>wrong</webServiceKey></sms>")).Item3)
+        Dim configFile = site.SitePath("admin", "db.config")
+        Dim config = File.ReadAllText(configFile)
+        Try
+            File.WriteAllText(configFile, config.Replace("<webServiceKey>YOUR_WEB_SERVICE_KEY</webServiceKey>", "<webServiceKey></webServiceKey>"))
+            Assert.Contains("Failed security token check", site.Fetch("dbsms.ashx", Text.Encoding.UTF8.GetBytes("<sms><webServiceKey></webServiceKey></sms>")).Item3)
+        Finally
+            File.WriteAllText(configFile, config)
+        End Try
     End Sub
 
     <Fact>
@@ -185,6 +196,10 @@ Public Class PagesTests
         Assert.Equal("OK", site.Fetch("isready.ashx?p=uploads/" & name & ".pdf").Item3)
         Assert.False(File.Exists(site.SitePath("uplprogress", name & ".progress")))
         File.Delete(site.SitePath("uploads", name & ".pdf"))
+        File.WriteAllText(site.SitePath("keyStore", name), "kept")
+        Assert.Equal("OK", site.Fetch("isready.ashx?p=keyStore/" & name).Item3)
+        Assert.True(File.Exists(site.SitePath("keyStore", name)))
+        File.Delete(site.SitePath("keyStore", name))
     End Sub
 
     Private Function Command(ByVal xml As String) As String
@@ -200,6 +215,17 @@ Public Class PagesTests
         Assert.Equal("OK", site.Fetch("rdv2/rdmaker.ashx?dbfileName=index.html&rootName=index.html&site=%2F&mykey=" & key).Item3)
         Assert.Equal("light", Command("<rd><dbcmd>getthemes</dbcmd><site>/</site></rd>"))
         Assert.Equal("", Command("<rd><dbcmd>frobnicate</dbcmd></rd>"))
+        ' Nothing outside the sites folder is opened, written or deleted.
+        Assert.Equal("File not found", Command("<rd><dbcmd>open</dbcmd><site>/</site><dbfileName>/../../admin/db.config</dbfileName><key>" & key & "</key></rd>"))
+        Dim outside = "t" & Guid.NewGuid().ToString("N") & ".html"
+        Assert.Equal("File not found", Command("<rd><dbcmd>save</dbcmd><site>/</site><dbfileName>../../uploads/" & outside & "</dbfileName><dbhtml>x</dbhtml><key>" & key & "</key></rd>"))
+        Assert.False(File.Exists(site.SitePath("uploads", outside)))
+        Assert.Equal("Only .html pages are saved", Command("<rd><dbcmd>save</dbcmd><site>/</site><dbfileName>page.aspx</dbfileName><dbhtml>x</dbhtml><key>" & key & "</key></rd>"))
+        Assert.False(File.Exists(site.SitePath("rdv2", "sites", "page.aspx")))
+        File.WriteAllText(site.SitePath("uploads", outside), "kept")
+        site.Fetch("rdv2/rdmaker.ashx?delfile=../uploads/" & outside)
+        Assert.True(File.Exists(site.SitePath("uploads", outside)))
+        File.Delete(site.SitePath("uploads", outside))
     End Sub
 
     <Fact>
@@ -215,6 +241,10 @@ Public Class PagesTests
         Assert.False(File.Exists(site.SitePath("rdv2", "sites", name)))
         Assert.Equal("<p>old</p>", File.ReadAllText(site.SitePath("rdv2", "backup", name)))
         File.Delete(site.SitePath("rdv2", "backup", name))
+        File.WriteAllText(site.SitePath("uploads", name), "kept")
+        Assert.Contains("../../uploads/" & name & " ...File not found", Command("<req><dbcmd>deletefiles</dbcmd><site>/</site><dbfilesToDelete>../../uploads/" & name & "</dbfilesToDelete><dbWebService><rd><dbfilesToDelete>x</dbfilesToDelete></rd></dbWebService></req>"))
+        Assert.True(File.Exists(site.SitePath("uploads", name)))
+        File.Delete(site.SitePath("uploads", name))
     End Sub
 
     <Fact>

@@ -30,6 +30,30 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub StateKeepsRequestTextAndCookiesExpireWhereTheyWereWritten()
+        ' A forwarded protocol that holds a CDATA end comes back in the hit state as it was.
+        Dim cookies As New CookieContainer
+        Dim headers As New WebHeaderCollection From {{"X-Forwarded-Proto", "http]]>x"}}
+        Dim state = Text.RegularExpressions.Regex.Match(site.Fetch("calmezo.aspx?ac=onsys", cookies:=cookies, headers:=headers).Item3, "var galbezaState='([^']*)';").Groups(1).Value
+        Dim Send = Function(jar As CookieContainer) site.Fetch("calmezo.aspx?ac=onsys", Text.Encoding.UTF8.GetBytes("<request><galbezaState>" & state & "</galbezaState><AJAX><eventSource>btnSave</eventSource>" &
+                                                                                      "<eventType>click</eventType><field name=""city"" value=""Bath""/></AJAX></request>"), cookies:=jar, headers:=headers)
+        Assert.Contains("fields:{""city"":""Bath""}", Send(cookies).Item3)
+        ' Without the browser cookie, each cookie is expired for the domain that db.config gives cookies.
+        Dim configFile = Path.Combine(site.Root, "001_QualeTo", "src", "admin", "db.config")
+        Dim config = File.ReadAllText(configFile)
+        Try
+            File.WriteAllText(configFile, config.Replace("</setup>", "<cookieDomain>127.0.0.1</cookieDomain></setup>"))
+            Dim other As New CookieContainer
+            other.Add(site.BaseUri, New Cookie("flavour", "mint"))
+            Dim reply = Send(other)
+            Assert.Contains("reloadUrl(100)", reply.Item3)
+            Assert.Matches("flavour=;.*domain=127\.0\.0\.1", reply.Item2("Set-Cookie").ToLower())
+        Finally
+            File.WriteAllText(configFile, config)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LongReplyIsFetchedInBlocks()
         Dim big As New String("z"c, 20000)
         Assert.Contains("""city"":""" & big & """}", New Browser(site, "onware").Send({{"city", big}}))
@@ -58,7 +82,7 @@ Public Class SiteTests
         Try
             File.WriteAllText(configFile, config.Replace("</connectionSpecs>", "<connectionSpec type=""ONSYS"" host=""localhost"" port=""1"" /></connectionSpecs>").
                 Replace("</dbconfig>", "<entryPoint qcode=""stopped""><loginHost>localhost</loginHost><loginHostType>ONSYS</loginHostType><loginAccount>DEMO</loginAccount>" &
-                        "<loginUser>demo</loginUser><loginPassword>demo</loginPassword></entryPoint></dbconfig>"))
+                        "<loginUser>demo</loginUser><loginPassword>demo</loginPassword><loginPublicUser>ann/x</loginPublicUser></entryPoint></dbconfig>"))
             Dim logs = Directory.GetFiles(debugDir).Length
             Assert.Contains("An error occured.", site.Hit("calmezo.aspx?ac=stopped", New CookieContainer))
             Assert.True(Directory.GetFiles(debugDir).Length > logs)

@@ -18,7 +18,7 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
 
         If Len(context.Request.QueryString("delfile")) > 0 Then
             Dim delThis = Microsoft.JScript.GlobalObject.unescape(context.Request.QueryString("delfile"))
-            IO.File.Delete(context.Server.MapPath(delThis))
+            IO.File.Delete(inSites(context.Server.MapPath(delThis), context))
             context.Response.Write("OK")
             Exit Sub
         End If
@@ -245,6 +245,7 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
                 For Each delFile In delFiles
                     Dim filepath As String = Path.Combine(scrFileFolder, delFile)
                     Try
+                        inSites(filepath, context)
                         takeBackup(scrFileFolder, delFile)
                         IO.File.Delete(filepath)
                         deleteProblem = deleteProblem & "<li class='smallf'>" & delFile & "...Deleted OK</li>"
@@ -427,6 +428,7 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
             vFileName = site & "/" & dbFileName
             filepath = rd & "\" & dbFileName
         End If
+        inSites(filepath, context)
         If Not IO.File.Exists(filepath) Then
             oLogs.LogToFile("ERROR:File not found;" + filepath, , "~/debug")
 
@@ -484,7 +486,8 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
         End If
         vRootName = site & "/" & roots 'root will only change 
         Dim rd As String = context.Server.MapPath("" & "sites" & site)
-        Dim fn As String = rd & "\" & dbFileName
+        Dim fn As String = inSites(rd & "\" & dbFileName, context)
+        If LCase(IO.Path.GetExtension(fn)) <> ".html" And LCase(IO.Path.GetExtension(fn)) <> ".htm" Then Throw New ArgumentException("Only .html pages are saved")
         Dim force = ""
         Dim myp As Xml.XmlNode
         myp = oXml.SelectSingleNode("//force")
@@ -606,6 +609,11 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
 
         Return "OK"
 
+    End Function
+    ''' <summary>A path inside the sites folder, as it is; any other is not found.</summary>
+    Function inSites(filePath As String, context As Web.HttpContext) As String
+        If Not (New dbUtils).isInFolder(context.Server.MapPath("sites"), filePath) Then Throw New IO.FileNotFoundException("File not found", CStr(gp(filePath)))
+        Return filePath
     End Function
     Function gp(inp)
         Return IO.Path.GetFileName(inp)
