@@ -176,7 +176,7 @@ Public Class dbConfig
         Dim appConfig As System.Xml.XmlDocument = CType(Current.Application("configXML"), System.Xml.XmlDocument)
         Dim qString As String = "//connectionSpec[@type='" & type & "' and @host='" & host & "']"
 
-        Dim xmlAtt As XmlAttribute = appConfig.SelectSingleNode(qString).Attributes.GetNamedItem(attrib)
+        Dim xmlAtt As XmlAttribute = appConfig.SelectSingleNode(qString)?.Attributes.GetNamedItem(attrib)
 
         If IsNothing(xmlAtt) Then
             If defVal <> "" Then Return defVal

@@ -163,7 +163,7 @@ Public Class dbToXLS
                                 ' pieces are already bare. These trims run whether or not the
                                 ' field actually starts or ends with the qualifier.
                                 If i = 1 Then cellValue = Mid(cellValue, 2)
-                                If i = colCount Then cellValue = Left(cellValue, Len(cellValue) - 1)
+                                If i = colCount And Len(cellValue) > 0 Then cellValue = Left(cellValue, Len(cellValue) - 1)
                             End If
                         End If
                         Dim cSymbol = ""

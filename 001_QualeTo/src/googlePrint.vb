@@ -21,28 +21,29 @@ Public Class googlePrint
 
         Dim client As TcpClient
         client = New TcpClient(serverIP, serverPort)
+        Try
 
-        Dim data As [Byte]() = System.Text.Encoding.ASCII.GetBytes(message)
+            Dim data As [Byte]() = System.Text.Encoding.ASCII.GetBytes(message)
 
-        Dim stream As NetworkStream = client.GetStream()
+            Dim stream As NetworkStream = client.GetStream()
 
-        stream.Write(data, 0, data.Length)
+            stream.Write(data, 0, data.Length)
 
-        Dim bytes As [Byte]() = New [Byte](10000) {}
+            Dim bytes As [Byte]() = New [Byte](10000) {}
 
-        Dim responseData As [String] = [String].Empty
+            Dim responseData As [String] = [String].Empty
 
-        Dim i As Int32 = [stream].Read(bytes, 0, bytes.Length)
+            Dim i As Int32 = [stream].Read(bytes, 0, bytes.Length)
 
-        While i <> 0
-            responseData += System.Text.Encoding.ASCII.GetString(bytes, 0, i)
-            If stream.DataAvailable Then
+            ' The reply ends when the print server closes the connection.
+            While i <> 0
+                responseData += System.Text.Encoding.ASCII.GetString(bytes, 0, i)
                 i = [stream].Read(bytes, 0, bytes.Length)
-            Else
-                i = 0
-            End If
-        End While
+            End While
 
-        Return responseData
+            Return responseData
+        Finally
+            client.Close()
+        End Try
     End Function
 End Class

@@ -62,6 +62,14 @@ Public Class DirectiveTests
                 Assert.Equal("bolt", sheet.Cells(2, 1).Text)
                 Assert.Equal(30.0, CDbl(sheet.Cells(3, 2).Value))
             End Using
+            ' Quoted fields, and a blank line at the end.
+            File.WriteAllText(site.SitePath("uploads", name & ".csv"), """part"",""qty""" & vbLf & """bolt, long"",""12""" & vbLf & vbLf)
+            Assert.Contains("<csvTOxlsx><![CDATA[OK]]", New Browser(site, "onsys").Directive(
+                "<csvTOxlsx><csvPath>uploads/" & name & ".csv</csvPath><excelPath>uploads/" & name & ".xlsx</excelPath><formatDelimiter>,</formatDelimiter>" &
+                "<wks>Stock</wks><textDelimiterASCI>34</textDelimiterASCI><rowDelimiterASCI>10</rowDelimiterASCI></csvTOxlsx>"))
+            Using package As New OfficeOpenXml.ExcelPackage(New FileInfo(site.SitePath("uploads", name & ".xlsx")))
+                Assert.Equal("bolt, long", package.Workbook.Worksheets("Stock").Cells(2, 1).Text)
+            End Using
         Finally
             File.Delete(site.SitePath("uploads", name & ".csv"))
             File.Delete(site.SitePath("uploads", name & ".xlsx"))
@@ -92,7 +100,10 @@ Public Class DirectiveTests
                                                             If n = 0 Then Exit Do
                                                             total += n
                                                         Loop
-                                                        Dim answer = Text.Encoding.ASCII.GetBytes("PRINTED " & total)
+                                                        ' The answer comes in two packets.
+                                                        stream.Write(Text.Encoding.ASCII.GetBytes("PRINTED "), 0, 8)
+                                                        Threading.Thread.Sleep(300)
+                                                        Dim answer = Text.Encoding.ASCII.GetBytes(CStr(total))
                                                         stream.Write(answer, 0, answer.Length)
                                                         Return total
                                                     End Using

@@ -220,6 +220,11 @@ Public Class PagesTests
         Dim outside = "t" & Guid.NewGuid().ToString("N") & ".html"
         Assert.Equal("File not found", Command("<rd><dbcmd>save</dbcmd><site>/</site><dbfileName>../../uploads/" & outside & "</dbfileName><dbhtml>x</dbhtml><key>" & key & "</key></rd>"))
         Assert.False(File.Exists(site.SitePath("uploads", outside)))
+        ' A page saved over one without a guid is written as it was sent.
+        File.WriteAllText(site.SitePath("rdv2", "sites", outside), "<p class=""a"">old</p>")
+        Assert.Equal("OK", Command("<rd><dbcmd>save</dbcmd><site>/</site><dbfileName>" & outside & "</dbfileName><dbhtml><![CDATA[<p class=""b"">new</p>]]></dbhtml><key>" & key & "</key></rd>"))
+        Assert.Equal("<p class=""b"">new</p>", File.ReadAllText(site.SitePath("rdv2", "sites", outside)))
+        File.Delete(site.SitePath("rdv2", "sites", outside))
         Assert.Equal("Only .html pages are saved", Command("<rd><dbcmd>save</dbcmd><site>/</site><dbfileName>page.aspx</dbfileName><dbhtml>x</dbhtml><key>" & key & "</key></rd>"))
         Assert.False(File.Exists(site.SitePath("rdv2", "sites", "page.aspx")))
         File.WriteAllText(site.SitePath("uploads", outside), "kept")

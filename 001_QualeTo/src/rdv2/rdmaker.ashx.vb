@@ -524,7 +524,8 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
 
         Dim guid As String = ""
         Try
-            If IO.File.Exists(fn) Then
+            ' The saved page keeps the guid of the page on disk, when both have one.
+            If IO.File.Exists(fn) AndAlso InStr(IO.File.ReadAllText(fn), "guid=") > 0 AndAlso InStr(dbHtml, "guid=") > 0 Then
                 Dim stg = IO.File.ReadAllText(fn)
 
 
