@@ -49,6 +49,15 @@ Module Module1
 
     End Sub
 
+    ''' <summary>The job's fields as the trace keeps them: the login and password (fields 5 and 6) are masked.</summary>
+    Private Function safeArgs(ByVal sArgs As String) As String
+        Dim ax As String() = Split(sArgs, "%|@")
+        For i As Integer = 5 To Math.Min(6, UBound(ax))
+            If Len(ax(i)) > 0 Then ax(i) = "***"
+        Next
+        Return Join(ax, "%|@")
+    End Function
+
     Sub Main(args As String())
 
         Dim logDir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logs")
@@ -56,7 +65,7 @@ Module Module1
         ' Each run gets its own trace file, named by a 32-character GUID with the hyphens removed.
         ' The shared status line goes to sLogFile instead.
         myLogFile = Path.Combine(logDir, GetGUID & ".txt")
-        TestPoint("TP1: ARGS:" & Join(args, "***"), , )
+        TestPoint("TP1: ARGS:" & safeArgs(Join(args, "***")), , )
 
         ' Passing any second argument turns on verbose mode; its value is never read.
         If UBound(args) > 0 Then bVerbose = True
@@ -101,7 +110,7 @@ Module Module1
             ' Spaces arrive encoded as "~|~" so the whole job fits in one argument. They must be
             ' restored before splitting.
             myargs = Replace(myargs, "~|~", " ") 'REVERSE THE PROTECTION OF SPACES
-            TestPoint("TP101:" & myargs)
+            TestPoint("TP101:" & safeArgs(myargs))
             Dim pdfMaker As New dbHtmlToPdf
 
             Dim sLogin As String = ""

@@ -28,4 +28,19 @@ Public Class dbPdfMakerTests
         End Using
         Directory.Delete(dir, True)
     End Sub
+
+    <Fact>
+    Public Sub FailedConversionTracesTheJobWithoutItsPassword()
+        Dim logs = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "logs")
+        Dim missing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "invoicefpx.html")
+        Dim p As New Process
+        p.StartInfo.FileName = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dbPdfMaker.exe")
+        p.StartInfo.UseShellExecute = False
+        p.StartInfo.Arguments = Join({missing, "", Path.GetTempPath(), missing & ".pdf", "yes", "ann", "s3cret", "0"}, "%|@")
+        p.Start()
+        Assert.True(p.WaitForExit(60000))
+        Dim trace = Directory.GetFiles(logs).OrderBy(Function(f) File.GetLastWriteTime(f)).Select(Function(f) File.ReadAllText(f)).Last(Function(t) t.Contains("TRACE START"))
+        Assert.Contains("%|@***%|@***%|@0", trace)
+        Assert.DoesNotContain("s3cret", trace)
+    End Sub
 End Class
