@@ -272,7 +272,7 @@ Public Class DBMail
         Dim oResourceL As XmlNodeList = xmldom.SelectNodes("//resource")
 
 
-        Dim mView As AlternateView = AlternateView.CreateAlternateViewFromString(mailMsg.Body, Nothing, Mime.MediaTypeNames.Text.Html)
+        Dim mView As AlternateView = AlternateView.CreateAlternateViewFromString(mailMsg.Body, Nothing, If(mailMsg.IsBodyHtml, Mime.MediaTypeNames.Text.Html, Mime.MediaTypeNames.Text.Plain))
         For Each oNode As XmlNode In oResourceL
 
             If Not IsNothing(oNode.Attributes.GetNamedItem("cid")) Then
@@ -401,7 +401,7 @@ SKP:
             Next
 
             joined = Join(nonEmpty, ",")
-            ret = Split(joined, "|")
+            ret = Split(joined, ",")
             If ret.Length < 1 And Len(fieldName) > 0 Then mLog.logMail("FAILED - " & sendGridtxt & " - ", xEmlFileName, xAdr, " ERROR: No email address in '" & fieldName & "' field..", xmldom) : Return nonEmpty
             Return ret
         End If

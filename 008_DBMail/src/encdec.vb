@@ -40,7 +40,7 @@ Public Class encdec : Implements IDisposable
         AES.Key = AES_Key
         AES.Mode = CipherMode.ECB 'ECB für Simpleaccess, CBC für Masteraccess (würde Direktverbindung zu SQL-Server bedingen)
 
-        Dim DataToEncrypt() As Byte = ASCIIEncoding.ASCII.GetBytes(input)
+        Dim DataToEncrypt() As Byte = UTF8Encoding.UTF8.GetBytes(input)
 
         Dim Encryptor As ICryptoTransform = AES.CreateEncryptor
 
@@ -63,7 +63,7 @@ Public Class encdec : Implements IDisposable
 
         Dim Decryptor As ICryptoTransform = AES.CreateDecryptor
 
-        AES_Decrypted = ASCIIEncoding.ASCII.GetString(Decryptor.TransformFinalBlock(DataToDecrypt, 0, DataToDecrypt.Length))
+        AES_Decrypted = UTF8Encoding.UTF8.GetString(Decryptor.TransformFinalBlock(DataToDecrypt, 0, DataToDecrypt.Length))
         Return AES_Decrypted
     End Function
 

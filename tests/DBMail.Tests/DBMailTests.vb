@@ -93,6 +93,23 @@ Public Class DBMailTests
         Dim message = smtp.NextMessage()
         Assert.Contains("Subject: Ready", message)
         Assert.Contains("Your order is ready.", message)
+        Assert.DoesNotContain("text/html", message)
+    End Sub
+
+    <Fact>
+    Public Sub CommaDelimitedRecipientsAreMailedOneByOne()
+        Dim mail = Mailer()
+        mail.eSmtpUseCommaDelimiter = "true"
+        Assert.Equal("OK", mail.SendDBMail("list.eml", Email("<to>ann@customer.example,bob@customer.example</to><to>cy@customer.example</to>")))
+        For Each address In {"ann", "bob", "cy"}
+            Assert.Matches("\nTo: " & address & "@customer.example\r?\n", smtp.NextMessage())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EncdecKeepsTextThatIsNotAscii()
+        Dim crypto As New DBMail.encdec
+        Assert.Equal("Müller, 5 €", crypto.AES_Decrypt(crypto.AES_Encrypt("Müller, 5 €", "k"), "k"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
