@@ -37,6 +37,9 @@ Public Class Form2
             WriteStatus("Pool created")
             makePoolButton.Text = "Destroy Pool"
         Else
+            ' An open pool is closed first, so its connections go back to the server.
+            If d3Pool.PoolOpen Then d3Pool.ClosePool()
+            openPoolButton.Text = "Open Pool"
             d3Pool = Nothing
             WriteStatus("Pool destroyed")
             makePoolButton.Text = "Make Pool"
@@ -47,6 +50,7 @@ Public Class Form2
     ' Takes action on a d3Pool, made on a past button press.  Toggles open - to - close - to - open.
     Private Sub openPoolButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles openPoolButton.Click
 
+        If d3Pool Is Nothing Then WriteStatus("Pool didn't open") : Exit Sub
         If d3Pool.PoolOpen = False Then
 
             ' Adjust the parameters of OpenPool() to match your implementation.
@@ -72,15 +76,16 @@ Public Class Form2
     'Attempt to acquire a connection from the d3Pool and return it to the pool.  A d3Conn may not be useable after it is returned to a d3Pool.
     Private Sub getConnButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles getConnButton.Click
 
-        ' ReDim replaces the array on every click, so the release loop only sees the connections
-        ' from the latest Get.
-        ReDim d3Conns(NUMBER_CONNS - 1)
+        ' ReDim Preserve keeps the connections of an earlier Get; each goes back to the pool before
+        ' a new one is taken in its place.
+        ReDim Preserve d3Conns(NUMBER_CONNS - 1)
 
         For i = 0 To NUMBER_CONNS - 1
+            If d3Pool IsNot Nothing AndAlso d3Conns(i) IsNot Nothing Then d3Pool.ReleaseConnection(d3Conns(i), statusCode, statusMessage)
             d3Conns(i) = New Pick
             ' AndAlso checks dbConnected only when GetConnection returned True; both must hold to
             ' report the connection as acquired.
-            If d3Pool.GetConnection(d3Conns(i), statusCode, statusMessage) AndAlso d3Conns(i).dbConnected Then       'note that statusCode and statusMessage are also reported on events
+            If d3Pool IsNot Nothing AndAlso d3Pool.GetConnection(d3Conns(i), statusCode, statusMessage) AndAlso d3Conns(i).dbConnected Then       'note that statusCode and statusMessage are also reported on events
                 MessageBox.Show("Connection " & i & " acquired")
             Else
                 MessageBox.Show("Connection " & i & " NOT acquired")
@@ -92,7 +97,7 @@ Public Class Form2
     'Attempt to release connections
     Private Sub releaseConnButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles releaseConnButton.Click
         For i = 0 To NUMBER_CONNS - 1
-            If d3Pool.ReleaseConnection(d3Conns(i), statusCode, statusMessage) Then
+            If d3Pool IsNot Nothing AndAlso d3Conns IsNot Nothing AndAlso d3Pool.ReleaseConnection(d3Conns(i), statusCode, statusMessage) Then
                 MessageBox.Show("Connection " & i & " released")
             Else
                 MessageBox.Show("Connection " & i & " NOT released")
