@@ -1,5 +1,9 @@
 using System;
+using System.Globalization;
+using System.Net;
+using System.Net.Sockets;
 using System.Text;
+using System.Threading.Tasks;
 using System.Xml;
 using NoDotNet;
 using Xunit;
@@ -8,9 +12,9 @@ public class NoDotNetTests : IClassFixture<MVServerFixture>
 {
     const char AM = (char)254;
 
-    static NetSession Open(string password = "demo", string account = "DEMO")
+    static NetSession Open(string password = "demo", string account = "DEMO", string type = "netbasic")
     {
-        return NetObjects.OpenSession("127.0.0.1", "demo", password, account, "netbasic");
+        return NetObjects.OpenSession("127.0.0.1", "demo", password, account, type);
     }
 
     [Fact]
@@ -19,8 +23,45 @@ public class NoDotNetTests : IClassFixture<MVServerFixture>
         NetSession session = Open();
         Assert.True(session.IsActive);
         session.Close();
+        session.Open();
+        Assert.True(session.IsActive);
+        Assert.True(session.HeatBeat());
+        session.Close();
         Assert.Equal("Invalid user name or password", Assert.Throws<NetSessionException>(() => Open("wrong")).Message);
         Assert.StartsWith("Invalid Account Setup", Assert.Throws<NetSessionException>(() => Open("demo", "NOSUCH")).Message);
+        // A later session logs on to its own host only, not to one an earlier session named.
+        Assert.Throws<NetSessionException>(() => new NetSession("127.0.0.1", "DEMO", "demo", "wrong"));
+        Assert.Throws<NetSessionException>(() => new NetSession("127.0.0.2", "DEMO", "demo", "demo"));
+        // Without the QM client library there is no QM session, and the caller is told.
+        Assert.Throws<NetSessionException>(() => Open(type: "qm"));
+    }
+
+    /// <summary>A server on a port of its own that answers once with these bytes and closes.</summary>
+    static MessageController Answering(string answer)
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 0);
+        listener.Start();
+        Task.Run(() =>
+        {
+            using (TcpClient client = listener.AcceptTcpClient())
+            {
+                byte[] data = Encoding.GetEncoding("iso-8859-1").GetBytes(answer);
+                client.GetStream().Write(data, 0, data.Length);
+            }
+            listener.Stop();
+        });
+        return new MessageController("127.0.0.1", ((IPEndPoint)listener.LocalEndpoint).Port);
+    }
+
+    [Fact]
+    public void RepliesEndAtTheirLengthAndAClosedConnectionIsAnError()
+    {
+        Assert.True(Task.Run(() =>
+        {
+            Assert.Equal(new[] { "0", "ok" }, Answering("00000000040\u0001okNEXT").GetResponse());
+            Assert.Throws<SocketException>(() => Answering("00000000").GetResponse());
+            Assert.Throws<SocketException>(() => Answering("").SendMessage(NetSession.MessageType.HeatBeat, new string[1]));
+        }).Wait(20000));
     }
 
     [Fact]
@@ -52,6 +93,7 @@ public class NoDotNetTests : IClassFixture<MVServerFixture>
         paged.CommandBlockSize = 16;
         paged.Command = whole.Command;
         paged.Execute();
+        Assert.Equal((int)NetSession.ClientCommandStatus.CommandInProgress, paged.CommandStatus);
         var text = new StringBuilder(paged.Response);
         do
         {
@@ -99,8 +141,18 @@ public class NoDotNetTests : IClassFixture<MVServerFixture>
         Assert.Equal("", theirs.Read(id).StringValue);
         Assert.True(theirs.RecordLocked);
         Assert.Throws<NetFileException>(() => theirs.LockRecord(id, 1));
+        Assert.Throws<NetFileException>(() => theirs.Write(id, "Mallory"));
         file.UnLockRecord(id, 1);
         Assert.False(theirs.IsRecordLocked(id));
+        Assert.Equal("Hull", theirs.ReadField(id, 2).StringValue);
+        Assert.False(theirs.RecordLocked);
+
+        // Each record of a set carries its own read status; positions count from 1 to the last.
+        NetDataSet set = file.ReadRecords(new[] { id, "NOSUCH" });
+        Assert.Equal(0, set.GetRecordStatus(1));
+        Assert.Equal(1, set.GetRecordStatus(2));
+        Assert.True(set.Relative(1));
+        Assert.True(set.Relative(1));
 
         file.Close();
         file.Open();
@@ -148,5 +200,22 @@ public class NoDotNetTests : IClassFixture<MVServerFixture>
     {
         Assert.Equal(internalValue, NetObjects.Iconv(external, code));
         Assert.Equal(external, NetObjects.Oconv(internalValue, code));
+    }
+
+    [Fact]
+    public void DecimalsKeepTheirPointUnderACommaCultureAndFieldTakesLongSeparators()
+    {
+        CultureInfo culture = CultureInfo.CurrentCulture;
+        try
+        {
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+            Assert.Equal("123.45", NetObjects.Oconv("12345", "MD2"));
+            Assert.Equal("123.45", NetObjects.Oconv("12345", "MR2"));
+        }
+        finally
+        {
+            CultureInfo.CurrentCulture = culture;
+        }
+        Assert.Equal("b::c", Conversion.FIELD("a::b::c", "::", 2, 2));
     }
 }

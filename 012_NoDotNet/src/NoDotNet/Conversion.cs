@@ -372,9 +372,8 @@ namespace NoDotNet
                 if (!Commas)
                 {
                     String Nw = "N" + iDecPlaces.ToString();
-                    // "N" formatting uses the current culture. Commas are taken out below, but the
-                    // decimal mark follows the culture.
-                    lValueS = lValue.ToString(Nw);
+                    // "N" formatting with a point for the decimal mark; commas are taken out below.
+                    lValueS = lValue.ToString(Nw, new CultureInfo("en-US"));
                 }
                 else
                 {
@@ -494,9 +493,8 @@ namespace NoDotNet
                         fieldPos++;
                         occurances--;
                     }
-                    // Substring(1) drops one character of the leading separator. A separator
-                    // longer than one character leaves its remaining characters in front.
-                    return ret.Substring(1);
+                    // Drops the leading separator, whatever its length.
+                    return ret.Substring(seperator.Length);
                 }
             }
             catch (Exception) {}
@@ -609,7 +607,7 @@ namespace NoDotNet
             if (!Commas)
             {
                 String Nw = "N" + iDecPlaces.ToString();
-                outstr = lValue.ToString(Nw);
+                outstr = lValue.ToString(Nw, new CultureInfo("en-US"));
             }
             else
             {

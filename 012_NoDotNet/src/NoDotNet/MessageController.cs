@@ -53,9 +53,10 @@ namespace NoDotNet
                     while (true)
                     {
                         len = session.Client.Receive(data);
-                        if (len == -1)
+                        if (len < 1)
                         {
-                            
+                            // The server closed the connection before the whole reply came.
+                            throw new SocketException((int)SocketError.ConnectionReset);
                         }
                         retVal += Encoding.GetEncoding("iso-8859-1").GetString(data, 0, len);
                         if ((retVal.Length >= 10) && !checkLength)
@@ -72,11 +73,10 @@ namespace NoDotNet
                             }
 
                         }
-                        if ((retVal.Length == messageLength) && checkLength)
+                        if ((retVal.Length >= messageLength) && checkLength)
                         {
                             checkLength = false;
-                            messageLength = 0;
-                            return retVal.Split(Convert.ToChar(sep));
+                            return retVal.Substring(0, messageLength).Split(Convert.ToChar(sep));
                         }
                     }
             }
@@ -92,10 +92,10 @@ namespace NoDotNet
             while (true)
             {
                 len = session.Client.Receive(data);
-                if (len == -1)
+                if (len < 1)
                 {
-
-
+                    // The server closed the connection before the whole reply came.
+                    throw new SocketException((int)SocketError.ConnectionReset);
                 }
                 retVal += Encoding.GetEncoding("iso-8859-1").GetString(data, 0, len);
                 if ((retVal.Length >= 10) && !checkLength)
@@ -112,11 +112,10 @@ namespace NoDotNet
                     }
 
                 }
-                if ((retVal.Length == messageLength) && checkLength)
+                if ((retVal.Length >= messageLength) && checkLength)
                 {
                     checkLength = false;
-                    messageLength = 0;
-                    return retVal.Split(Convert.ToChar(sep));
+                    return retVal.Substring(0, messageLength).Split(Convert.ToChar(sep));
                 }
             }
         }
@@ -189,9 +188,11 @@ namespace NoDotNet
                             if (bR)
                             {
                                 retVal = "";
+                                checkLength = false;
                                 continue;
                             }
-                            
+                            // No node is left to fail over to.
+                            throw new SocketException((int)SocketError.ConnectionReset);
                         }
                         retVal += Encoding.GetEncoding("iso-8859-1").GetString(recvdata, 0, len);
                         if ((retVal.Length >= 10) && !checkLength)
@@ -208,11 +209,10 @@ namespace NoDotNet
                             }
 
                         }
-                        if ((retVal.Length == messageLength) && checkLength)
+                        if ((retVal.Length >= messageLength) && checkLength)
                         {
                             checkLength = false;
-                            messageLength = 0;
-                            return retVal.Split(Convert.ToChar(sep));
+                            return retVal.Substring(0, messageLength).Split(Convert.ToChar(sep));
                         }
                     }
                 case NetSession.ServerTypes.OpenQm:

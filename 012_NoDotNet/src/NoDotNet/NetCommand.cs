@@ -99,8 +99,9 @@ namespace NoDotNet
                     Response = resp[3];
                 }
             }
-            // The server's status in resp[0] overrides the paging status set above.
-            CommandStatus = Convert.ToInt32(resp[0]);
+            // The server's status in resp[0] counts unless more blocks of the reply are still to come.
+            if (CommandStatus != (int)NetSession.ClientCommandStatus.CommandInProgress)
+                CommandStatus = Convert.ToInt32(resp[0]);
         }
 
         public void Execute()
@@ -137,7 +138,8 @@ namespace NoDotNet
                         Response = resp[3];
                     }
                 }
-                CommandStatus = Convert.ToInt32(resp[0]);
+                if (CommandStatus != (int)NetSession.ClientCommandStatus.CommandInProgress)
+                    CommandStatus = Convert.ToInt32(resp[0]);
             }
         }
     }

@@ -337,9 +337,8 @@ namespace NoDotNet
 
         public int GetRecordStatus(int pos)
         {
-            // This check counts from 0 while the indexer counts from 1, so pos 0 throws and the
-            // last record is never reached.
-            if (pos > -1 && pos < RowCount)
+            // Positions count from 1, as the indexer's do.
+            if (pos > 0 && pos <= RowCount)
             {
                 return this[pos].RecordStatus;
             }
@@ -362,9 +361,8 @@ namespace NoDotNet
         public bool Relative(int pos)
         {
 
-            // The target must be above 0 and below Count, so Relative can never move onto the last
-            // record.
-            if (pos + position < recordSet.Count && pos + position > 0)
+            // The target must be a record: above 0 and at most Count.
+            if (pos + position <= recordSet.Count && pos + position > 0)
             {
                 position += pos;
                 return (true);

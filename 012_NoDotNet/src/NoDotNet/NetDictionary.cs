@@ -39,9 +39,8 @@ namespace NoDotNet
 		}
 		public void Open()
 		{
-			// Recovers the bare name from "DICT.name"; a name with its own dots sends only the
-			// part up to the next dot, e.g. "DICT.A.B" sends "A".
-			string[] msgParams = new string[] { FileName.Split('.')[1], NetFileLockStrategy.ToString(), NetFileReleaseStrategy.ToString() };
+			// Recovers the bare name from "DICT.name", dots and all: "DICT.A.B" sends "A.B".
+			string[] msgParams = new string[] { FileName.Substring(5), NetFileLockStrategy.ToString(), NetFileReleaseStrategy.ToString() };
 			string[] result = msg.SendMessage(NetSession.MessageType.OpenDictionary, msgParams);
 			if (result[0] != "0")
 				throw new Exception();
@@ -66,6 +65,7 @@ namespace NoDotNet
 			// returned array does not change Record. On any other status an empty array comes
 			// back, and status "2" also sets RecordLocked.
 			RecordString = "";
+			RecordLocked = false;
 			if (result[0] == "0")
 			{
 				RecordString = result[1];
@@ -97,6 +97,7 @@ namespace NoDotNet
 			string[] result = msg.SendMessage(NetSession.MessageType.ReadNamedField, msgParams);
 
 			RecordString = "";
+			RecordLocked = false;
 			if (result[0] == "0")
 			{
 				RecordString = result[1];
@@ -126,6 +127,7 @@ namespace NoDotNet
 			string[] result = msg.SendMessage(NetSession.MessageType.ReadFields, msgParams);
 
 			RecordString = "";
+			RecordLocked = false;
 			if (result[0] == "0")
 			{
 				RecordString = result[1];
@@ -154,6 +156,7 @@ namespace NoDotNet
 			string[] result = msg.SendMessage(NetSession.MessageType.ReadField, msgParams);
 
 			RecordString = "";
+			RecordLocked = false;
 			if (result[0] == "0")
 			{
 				RecordString = result[1];
@@ -184,6 +187,7 @@ namespace NoDotNet
 			string[] result = msg.SendMessage(NetSession.MessageType.ReadRecord, msgParams);
 
 			RecordString = "";
+			RecordLocked = false;
 			if (result[0] == "0")
 			{
 				RecordString = result[1];
@@ -317,6 +321,8 @@ namespace NoDotNet
             string[] msgParams = new string[] { this.FileName, recordId, record };
 
             string[] result = msg.SendMessage(NetSession.MessageType.Write, msgParams);
+            if (result[0] != "0")
+                throw new NetFileException("Record not written");
         }
 
     }

@@ -67,7 +67,7 @@ namespace NoDotNet
                     
                     NetDynArray nDyn = this.Read(rId);
                     records.Add(rId, nDyn);
-                    records[rId].RecordStatus = 0;
+                    records[rId].RecordStatus = FileStatus;
                 }
                 catch(Exception ex)
                 {
@@ -89,7 +89,7 @@ namespace NoDotNet
                 {
                     NetDynArray nDyn = this.ReadFields(rId, fieldNumbers);
                     records.Add(rId, nDyn);
-                    records[rId].RecordStatus = 0;
+                    records[rId].RecordStatus = FileStatus;
                 }
                 catch(Exception ex)
                 {
@@ -110,7 +110,7 @@ namespace NoDotNet
                 {
                     NetDynArray nDyn = this.ReadNamedFields(rId, fieldNames);
                     records.Add(rId, nDyn);
-                    records[rId].RecordStatus = 0;
+                    records[rId].RecordStatus = FileStatus;
                 }
                 catch(Exception ex)
                 {
@@ -141,6 +141,8 @@ namespace NoDotNet
             message[5] = fieldName;
             string[] result = this.msg.SendMessage(NetSession.MessageType.ReadNamedField, message);
             RecordString = "";
+            RecordLocked = false;
+            FileStatus = Convert.ToInt32("0" + result[0]);
             if (result[0] == "0")
             {
                 RecordString = result[1];
@@ -177,6 +179,8 @@ namespace NoDotNet
             message[5] = string.Join("|", fieldNames);
             string[] result = this.msg.SendMessage(NetSession.MessageType.ReadNamedFields, message);
             RecordString = "";
+            RecordLocked = false;
+            FileStatus = Convert.ToInt32("0" + result[0]);
 
             if (result[0] == "0")
             {
@@ -214,6 +218,8 @@ namespace NoDotNet
             message[5] = String.Join(",", fieldNumbers);
             string[] result = this.msg.SendMessage(NetSession.MessageType.ReadFields, message);
             RecordString = "";
+            RecordLocked = false;
+            FileStatus = Convert.ToInt32("0" + result[0]);
             if (result[0] == "0")
             {
                 RecordString = result[1];
@@ -250,6 +256,8 @@ namespace NoDotNet
             message[5] = fieldNumber.ToString();
             string[] result = this.msg.SendMessage(NetSession.MessageType.ReadField, message);
             RecordString = "";
+            RecordLocked = false;
+            FileStatus = Convert.ToInt32("0" + result[0]);
             if (result[0] == "0")
             {
                 RecordString = result[1];
@@ -284,6 +292,8 @@ namespace NoDotNet
 
             string[] result = this.msg.SendMessage(NetSession.MessageType.ReadRecord, message);
             RecordString = "";
+            RecordLocked = false;
+            FileStatus = Convert.ToInt32("0" + result[0]);
             if (result[0] == "0")
             {
                 RecordString = result[1];
@@ -429,6 +439,10 @@ namespace NoDotNet
             message[1] = recordId;
             message[2] = record;
             string[] result = this.msg.SendMessage(NetSession.MessageType.Write, message);
+            if (result[0] != "0")
+            {
+                throw new NetFileException("Record not written");
+            }
         }
     }
 }

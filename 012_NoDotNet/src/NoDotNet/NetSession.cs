@@ -25,6 +25,7 @@ namespace NoDotNet
             string[] clusters = hostName.Split(';');
             string errMessage = "Unknown exception";
             string[] result = new string[0];
+            ipClusters.Clear();
             foreach(string cluster in clusters)
             {
                 ipClusters.Add(cluster);
@@ -164,11 +165,13 @@ namespace NoDotNet
                             this.Password = password;
                             bResult = QmCliLib.QmCliLib.Connect(hostName, 4243, userName, password, accountName);
                             msg = new MessageController();
-                            this.IsActive = true;
+                            this.IsActive = bResult;
+                            if (!bResult) errMessage = QmCliLib.QmCliLib.Error();
                         }
                         catch (Exception ex)
                         {
                             this.IsActive = false;
+                            errMessage = ex.Message;
                         }
 
                         
@@ -176,8 +179,11 @@ namespace NoDotNet
                     catch (Exception ex)
                     {
                         this.IsActive = false;
+                        errMessage = ex.Message;
                     }
-                    return;
+                    // A session that did not connect is refused, as a failed netbasic logon is.
+                    if (this.IsActive) return;
+                    break;
                 default:
                     return;
             }
@@ -188,7 +194,12 @@ namespace NoDotNet
         }
         public void Open()
         {
-            NetSession session = new NetSession(Hostname, Account, UserName, Password, ServerType.ToString().ToLower());
+            // Connects again as the constructor did, with the type names its switch takes, and
+            // this session goes on over the new connection.
+            NetSession session = new NetSession(Hostname, Account, UserName, Password, ServerType == ServerTypes.OpenQm ? "qm" : ServerType == ServerTypes.MvonSharp ? "mvon#" : "netbasic");
+            msg = session.msg;
+            IpAddress = session.IpAddress;
+            IsActive = session.IsActive;
         }
         public bool HeatBeat()
         {
