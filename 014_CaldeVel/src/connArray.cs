@@ -743,7 +743,7 @@ namespace CaldeVel {
                     return;
                 }
                 if (IsDate()) {
-                    if (value.IndexOf(connConstants.VM) >0) {
+                    if (value.IndexOf(connConstants.VM) >=0) {
                         string[] vals = value.Split('\u00FD');
                         for (int i=0; i<vals.Length;i++) {
                             vals[i] = fu.iconv(vals[i],Conversion);
@@ -1234,7 +1234,7 @@ namespace CaldeVel {
             partDecimal= fu.toNumeric(partDecimal);
             try {
                 int.Parse(partDecimal);
-            }catch (FormatException ) {
+            }catch (Exception ) {
 
             }
 

@@ -217,8 +217,10 @@ namespace CaldeVel
 				}
 				while (!convString.EndsWith(this.LF));
 			}
-			catch (SocketException e)
+			catch (Exception ex) when (ex is SocketException || ex.InnerException is SocketException)
 			{
+				// The reader wraps a socket's failure in an IOException.
+				SocketException e = ex as SocketException ?? (SocketException)ex.InnerException;
 				string Error ="En getBuffer: ;" + this.BuffSal + ";";
 				this.WriteMessage(Error, e);
 								
@@ -391,7 +393,9 @@ namespace CaldeVel
 
 			System.IO.StreamReader reader = bufin;
 
-			// Caps each drain read at one second; the timeout exception ends the loop.
+			// Caps each drain read at one second; the timeout exception ends the loop. The
+			// stream's own timeout is put back afterwards.
+			int timeout = reader.BaseStream.ReadTimeout;
 			reader.BaseStream.ReadTimeout = 1000;
 
 			do 
@@ -406,6 +410,7 @@ namespace CaldeVel
 				catch (Exception) { n = -1; }
 			}
 			while (n > 0);
+			reader.BaseStream.ReadTimeout = timeout;
 
 			return sb.ToString();
 		}

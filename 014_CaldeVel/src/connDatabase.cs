@@ -280,7 +280,7 @@ namespace CaldeVel
                         string D3AccountPassword, string TelNetUser, string TelNetPassword)
         {
             this.telnet = true; // key to continue with telnet conection
-            return this.opendb(Host, Port, Database, Username, Password, "", TelNetUser, TelNetPassword);
+            return this.opendb(Host, Port, Database, Username, Password, D3AccountPassword, TelNetUser, TelNetPassword);
         }
         private int opendb(string Host, int Port, string Database, string Username, string Password, 
                             string D3AccountPassword, string TelnetUser, string TelNetPassword)
@@ -322,6 +322,7 @@ namespace CaldeVel
                         {
                             for (iTryTelnet = 0; iTryTelnet < 5; iTryTelnet++) //5 telnet Attemps
                             {
+                                if (server == null) server = new TcpClient(server_ip, server_puerto); // a new connection for each new attempt
                                 connTelnet connTelnetObj = new connTelnet(TelnetUser, TelNetPassword, server);
                                 if (connTelnetObj.connect(5000, this.Debug)) //5 segundos
                                 {
@@ -374,6 +375,7 @@ namespace CaldeVel
                                 DSCCanal.setEntorno(Entorno);
                                 DSCCanal.setDebug(Debug);
                                 this.noConnectionReason = kDatabase_Success;
+                                _Host = Host; _Port = Port; _DataBaseName = Database; _UserLogin = Username; _Password = Password; _D3Password = D3AccountPassword;
                                 this.InitTimeout();
                                 this.m_BasicFunctions = new connFunctions(this);
                                 return 0;
@@ -381,6 +383,8 @@ namespace CaldeVel
                             else {
                                 conectado = false;
                                 server.Close();
+                                // A reply that names no reason still fails the open.
+                                if (noConnectionReason == kDatabase_Success) noConnectionReason = kDatabase_SocketError;
                                 return noConnectionReason;
                             }
                         }
@@ -1064,7 +1068,7 @@ namespace CaldeVel
             get { connTable[] ret = new connTable[v_Tables.Count];
             for (int i = 0; i < ret.Length; i++)
             {
-                ret[i] = (connTable)v_Tables[i];
+                ret[i] = ((connDatabase.m_Tables)v_Tables[i]).Tabla;
             }
             return ret;
             }
@@ -1079,13 +1083,17 @@ namespace CaldeVel
             {
                 for (j = 0; j < v_Tables.Count; j++)
                 {
-                    xx = (connTable)v_Tables[j];
+                    xx = ((connDatabase.m_Tables)v_Tables[j]).Tabla;
                     if (xx.getTableName().Equals(table.getTableName()))
                     {
                         return;
                     }
                 }
-                v_Tables.Add(table);
+                // The list holds the wrappers that getTable adds.
+                connDatabase.m_Tables mTable = new connDatabase.m_Tables();
+                mTable.Instances++;
+                mTable.Tabla = table;
+                v_Tables.Add(mTable);
             }
         }
         internal void RemoveTable(string TableName) {
@@ -1103,7 +1111,7 @@ namespace CaldeVel
         internal int IndexOfTable(string TableName) {
             for (int i = 0; i < v_Tables.Count; i++)
             {
-                if (((connTable)v_Tables[i]).getTableName().Equals(TableName))
+                if (((connDatabase.m_Tables)v_Tables[i]).Tabla.getTableName().Equals(TableName))
                 {
                     return i;
                 }
@@ -1115,7 +1123,7 @@ namespace CaldeVel
             int k = IndexOfTable(TableName);
             if (k >= 0)
             {
-                return (connTable)v_Tables[k];
+                return ((connDatabase.m_Tables)v_Tables[k]).Tabla;
             }
             else {
                 return null;

@@ -66,8 +66,8 @@ namespace CaldeVel
 		    } 
   
         set {
-		    //Get Current Delimiter
-		      String Delimiter=this.get_Delimiter();
+		    //Get Current Delimiter; one never set is the root's, the attribute mark
+		      String Delimiter=this.get_Delimiter() ?? connConstants.AM;
             //Clear this item 
 		      this.Clear();
 		      // The node is reset to a single raw string before being split again by its own
@@ -183,6 +183,8 @@ namespace CaldeVel
 			   throw new IndexOutOfRangeException("get_Item: index out of bound");
 		   }
 		   Lista.RemoveAt(Index);
+		   // With its last item gone the node is a leaf again.
+		   if ( Lista.Count == 0 ) set_Childrens(false);
 		} 
 
 		/// <summary>
@@ -232,11 +234,11 @@ namespace CaldeVel
 			//Primero a~nado los elementos y si el elemento actual era string lo convierto a connDynamicArray
 			if  ( Lista[0] is String ) {
 				String AuxValue=(String)Lista[0];
-				newDynArray=new connDynamicArray();
-				newDynArray.Parent=this;
-				newDynArray.set_Delimiter(Delimiter);
-				newDynArray.Value=AuxValue;
-				Lista[0]=newDynArray;
+				connDynamicArray oldDynArray=new connDynamicArray();
+				oldDynArray.Parent=this;
+				oldDynArray.set_Delimiter(Delimiter);
+				oldDynArray.Value=AuxValue;
+				Lista[0]=oldDynArray;
 			}	
 		
 			// After any insert the node is treated as having children.
@@ -394,8 +396,8 @@ namespace CaldeVel
 					 return i;
 				   }
 			   }      
-			   // When nothing matches in descending order the position is 0 rather than Count.
-			   this.LocatePos=0;
+			   // Value is smaller than every element, so its position is the end, Count.
+			   this.LocatePos=i;
 			   return -1;
 		   } 
          throw new ArgumentException("The order to search is incorrect");
@@ -439,9 +441,8 @@ namespace CaldeVel
 	private String toPick(connDynamicArray Item) {			
 		String Dato="";
 		String Delimiter="";
-		// A leaf returns this object's Value, not Item's; every call here passes Item as this or
-		// as a node with children.
-		if ( ! Item.hasChildren() ) return this.Value;
+		// A leaf returns its own Value.
+		if ( ! Item.hasChildren() ) return Item.Value;
 			for ( int i=0; i< Item.Count; i++ ) {
 				connDynamicArray Hijo=Item[i];
 				String Valor="";
@@ -487,6 +488,7 @@ namespace CaldeVel
 				hijo.add(Atributo);
 				hijo.childrens=false;
 				hijo.set_Delimiter(connConstants.AM);
+				hijo.Parent=this;
 				this.Lista.Add(hijo);
 				// The root's own delimiter is set to the attribute mark only when there is at
 				// least one attribute.
@@ -528,6 +530,7 @@ namespace CaldeVel
 					connDynamicArray hijo=new connDynamicArray();
 					hijo.add(Valor);
 					hijo.set_Delimiter(Delimiter);
+					hijo.Parent=Item;
 					Item.add(hijo);
 				}									
 			}
@@ -561,6 +564,7 @@ namespace CaldeVel
        for ( int i=Lista.Count; i<Index; i++ ) {
          connDynamicArray fillDA=new connDynamicArray();
          fillDA.set_Delimiter(Delim);
+         fillDA.Parent=this;
          fillDA.Value="";	
          this.Lista.Add(fillDA); 
        }

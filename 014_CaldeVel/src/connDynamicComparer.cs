@@ -16,14 +16,14 @@ namespace CaldeVel
 			string  stobjB = ((connDynamicArray)B).Value;
 			double objA = 0;
 			double objB = 0;
-			bool d = true;
+			bool d = true, dA = true, dB = true;
 			try
 			{
 				objA = double.Parse(stobjA);
 			}
 			catch(Exception)
 			{
-				d = false;
+				d = dA = false;
 			}
 			try
 			{
@@ -31,10 +31,13 @@ namespace CaldeVel
 			}
 			catch(Exception)
 			{
-				d = false;
+				d = dB = false;
 			}
 
-			// One unparsable side is enough to fall back to string order for the pair.
+			// Numbers come before text, so every pair is ordered the same way; two texts compare
+			// as strings.
+			if (dA != dB)
+				return dA ? -1 : 1;
 			if (!d)
 				return stobjA.CompareTo(stobjB);
 			else

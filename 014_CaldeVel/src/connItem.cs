@@ -204,13 +204,22 @@ namespace CaldeVel {
         /// Clones a connItem
         /// </summary>
          public  connItem Clone(){
-            // With no owning table, MemberwiseClone copies the item shallowly, so the clone shares
-            // the same fields array and field objects. With a table, the clone gets its own fields
-            // from createItem.
+            // With no owning table, the clone is a MemberwiseClone given copies of the fields and of
+            // their column groups, so edits to it stay in it. With a table, the clone gets its own
+            // fields from createItem.
             connItem dst;
 
             if (m_Table == null) {
                 dst=(connItem)MemberwiseClone();
+                dst.fields = new connField[fields.Length];
+                dst.m_Duplicated = new Hashtable();
+                for (int i = 0; i < fields.Length; i++) {
+                    dst.fields[i] = (connField)fields[i].Clone();
+                    dst.fields[i].Item = dst;
+                    int col = dst.fields[i].getColumnNumber();
+                    if (dst.m_Duplicated[col] == null) dst.m_Duplicated.Add(col, new DuplicatedItems());
+                    ((DuplicatedItems)dst.m_Duplicated[col]).Duplicated.Add(dst.fields[i]);
+                }
             }else {
                 dst = m_Table.createItem();
             }

@@ -203,7 +203,7 @@ namespace CaldeVel
 			for (int i=0; i<v_Criteria.Length;i++)
 				v_Criteria[i] = Criteria[i].Trim();
 			string v_SortBy							= SortBy.Trim();
-			string v_ColumnNames					= Trim(ColumnNames);
+			string v_ColumnNames					= Trim(ColumnNames).Trim();
 			this.baseDatos							= v_DataBase;
 			this.numRegistros						= 0;
 			if (TableName == null || TableName.Length==0)
@@ -766,7 +766,7 @@ namespace CaldeVel
 					}
 					else if (temporal.StartsWith("**") && temporal.EndsWith("**"))
 					{
-						registros.Add(temporal);
+						registros.Add(new string[] { temporal });
 						this.Keys.Add(temporal);
 						anadidos++;
 					}
@@ -866,8 +866,8 @@ namespace CaldeVel
 			if (indice+1 >=this.numRegistros)
 				return false;
 			indice++;
-			// Begins the read next records
-			if (indice+1>=registros.Count)
+			// Begins the read next records, while the server still holds rows not read
+			if (indice+1>=registros.Count && registros.Count<this.numRegistros)
 			{
 				string v_Entrada	= referencia + connConstants.AM + connConstants.AM + this.m_Cache;
 				string temporal		= this.baseDatos.call("GET_LISTADO", v_Entrada);

@@ -146,6 +146,11 @@ namespace CaldeVel
 			
 			//Creates the empty item
 			registroVacio = createItem();
+			if (registroVacio == null)
+			{
+				Error = true;
+				return false;
+			}
 			registroVacio.setFileManager(FuncFiles);
 			registroVacio.setHandle(Handle);
 			registroVacio.setTable(this);
@@ -338,6 +343,9 @@ namespace CaldeVel
 					registroVacio = getDiccionario();
 				else
 					registroVacio = getDiccionario("");
+				// No dictionary, no item.
+				if (registroVacio == null)
+					return null;
 
 				registroVacio.setValue("");
 				registroVacio.setHandle(Handle);
@@ -531,7 +539,7 @@ namespace CaldeVel
 		{
 			string primaryKeyField;
 			primaryKeyField = Item.getPrimaryKey().getValue();
-			return DeleteItem();
+			return DeleteItem(primaryKeyField);
 		}
 		
 		///<summary>
@@ -682,11 +690,11 @@ namespace CaldeVel
 			string rResult = FuncFiles.write(Handle, ItemID, Record);
 			
 			Modificado=false;
-			ControlReg(rResult);
+			bool returnControlReg = ControlReg(rResult);
 			
 			Registro = string.Copy(tempRegistro);
 			
-			return true;
+			return returnControlReg;
 		}
 		
 		///<summary>

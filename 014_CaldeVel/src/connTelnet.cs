@@ -161,21 +161,21 @@ namespace CaldeVel
                 _out.Write(outB,0,outB.Length);
                 _out.Flush();
             }catch(Exception e){
-                try { 
-                    throw(e);
-                }catch(Exception ){}
+                if (m_debug) Trace.WriteLine (e.Message);
+                throw;
             }
         }
         
         /// <summary>
         /// Does one Read per call and returns only that chunk's text, with telnet commands removed.
-        /// Any exception, including a receive timeout, returns null. Pending negotiation is
+        /// Any exception, including a receive timeout, returns null, and so does a closed connection. Pending negotiation is
         /// answered before returning.
         /// </summary>
         private string Receive() {
             string x="";
             try {
                 m_received = _in.Read(buffin, 0, 65554);
+                if (m_received == 0) return null; // the server closed the connection
                 x = ProcessLine();
                 Responder();    
             }
