@@ -1182,7 +1182,12 @@ namespace CaldeVel
         }
         private void m_Timer_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
-            this.close();
+            // An exchange with the server in progress holds the channel: the connection is then
+            // left open, and the end of the exchange starts the timeout again.
+            connCommunication canal = DSCCanal;
+            if (canal == null || !System.Threading.Monitor.TryEnter(canal)) return;
+            try { this.close(); }
+            finally { System.Threading.Monitor.Exit(canal); }
         }
         #endregion
 
