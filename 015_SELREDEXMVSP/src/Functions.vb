@@ -360,9 +360,10 @@ Public Class Functions
 
                 Next i
                 If amc = -1 Then
-                    'Add new value after the last am
+                    'Add new value after the last am; that new attribute is the one replaced
                     resultdarray.Add("")
                     tempstring = ""
+                    amc = resultdarray.Count
                 Else
                     ' Pads with empty attributes so that index amc - 1 exists before it is read.
                     If amc > inAMCount Then
@@ -448,9 +449,10 @@ Public Class Functions
 
                 Next i
                 If amc = -1 Then
-                    'Add new value after the last am
+                    'Add new value after the last am; that new attribute is the one replaced
                     resultdarray.Add("")
                     tempstring = ""
+                    amc = resultdarray.Count
                 Else
                     If amc > inAMCount Then
                         For i = (inAMCount + 2) To amc
@@ -468,9 +470,10 @@ Public Class Functions
                     tempvmarray.Add(inVMArray(i))
                 Next
                 If vmc = -1 Then
-                    'Return blank string
+                    'Return blank string; the new value is the one replaced
                     tempvmarray.Add("")
                     mvstring = ""
+                    vmc = tempvmarray.Count
                 Else
                     ' Pads with empty values so that index vmc - 1 exists before it is read.
                     If vmc > inVMCount Then

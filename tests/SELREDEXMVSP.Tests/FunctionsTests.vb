@@ -25,6 +25,10 @@ Public Class FunctionsTests
         Assert.Equal(M("A^B1]B2]B3^C^^X"), fn.Replace(rec, 5, "X"))
         Assert.Equal(M("A^X^B1]B2]B3^C"), fn.Insert(rec, 2, "X"))
         Assert.Equal(M("A^B1]X]B2]B3^C"), fn.Insert(rec, 2, 2, "X"))
+        ' -1 appends a new attribute or value and puts the value there.
+        Assert.Equal(M("A^B1]B2]B3^C^X"), fn.Replace(rec, -1, 1, "X"))
+        Assert.Equal(M("A^B1]B2]B3^C^X"), fn.Replace(rec, -1, 1, 1, "X"))
+        Assert.Equal(M("A^B1]B2]B3]X^C"), fn.Replace(rec, 2, -1, 1, "X"))
     End Sub
 
     <Fact>
