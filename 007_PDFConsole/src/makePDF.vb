@@ -174,14 +174,15 @@ Public Class makePDF
 
         If Button2.Text = "Start" Then
             Button2.Text = "Pause"
-            UpdateDB("started")
+            ' An unreachable site is shown and does not stop the queue from starting.
+            Try : UpdateDB("started") : Catch ex As Exception : Label1.Text = ex.Message : End Try
             OvalShape2.Visible = False
             OvalShape3.Visible = True
             Timer1.Enabled = True
             Timer2.Enabled = True
         Else
             Button2.Text = "Start"
-            UpdateDB("paused")
+            Try : UpdateDB("paused") : Catch ex As Exception : Label1.Text = ex.Message : End Try
             OvalShape2.Visible = True
             OvalShape3.Visible = False
             Timer1.Enabled = False
@@ -662,8 +663,9 @@ Public Class makePDF
                 lastTop = ""
             End If
 
-            ' Only the last 101 lines of the log are examined.
-            lngTemp = uboundA - 100
+            ' Only the last 100 lines of the log are examined, as many as the list keeps, so no line
+            ' trimmed from the list is still in the window to be counted again.
+            lngTemp = uboundA - 99
             If lngTemp < 0 Then lngTemp = 0
             ' Counting must run before the insert loop below. Both loops test Contains, so a line
             ' is counted only on the pass that first adds it.

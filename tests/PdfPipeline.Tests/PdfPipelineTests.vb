@@ -66,6 +66,27 @@ Public Class PdfPipelineTests
     End Sub
 
     <Fact>
+    Public Sub ConsoleStartsWithoutItsSiteAndCountsEachLogLineOnce()
+        Dim basePath = Path.Combine(Path.GetTempPath(), "pdfsite " & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(basePath, "uploadsin"))
+        File.WriteAllText(Path.Combine(bin, "dbpdf.config"), "<dbpdf><calmezo><baseUrl>http://127.0.0.1:" & SiteFixture.FreePort() & "/</baseUrl><basePath>" & basePath &
+                          "</basePath><login></login><pass></pass></calmezo></dbpdf>")
+        Using driver As New FormDriver(Function() New PDFConsole.makePDF)
+            Assert.Equal("Pause", driver.Read(Function(f) f.Controls.Find("Button2", True)(0).Text))
+            Assert.NotEqual("", driver.Read(Function(f) f.Controls.Find("Label1", True)(0).Text))
+            ' 101 failures in the log: the list keeps 100, and each is counted once however often the log is read.
+            File.WriteAllText(Path.Combine(bin, "logs", "pdflogs.txt"), String.Join(vbLf, Enumerable.Range(1, 102).Select(Function(i) "FAILED:f" & i & ".html")))
+            Assert.Equal("100", driver.Read(Function(f)
+                                                 For i = 1 To 16
+                                                     CType(f, PDFConsole.makePDF).updateList()
+                                                 Next
+                                                 Return f.Controls.Find("Label6", True)(0).Text
+                                             End Function))
+        End Using
+        Directory.Delete(basePath, True)
+    End Sub
+
+    <Fact>
     Public Sub ConsoleConvertsTheSitesQueueOneAtATime()
         WriteConfig(1, 1)
         Dim names = Enumerable.Range(1, 3).Select(Function(i) "q" & Guid.NewGuid().ToString("N").Substring(0, 8) & "fpx").ToList()
