@@ -74,7 +74,8 @@ Public Class Form1
             Timer1.Enabled = False
             Button1.Text = "Start"
             PictureBox1.BackColor = Color.Red
-            StopListener()
+            ' A listener that could not start has nobody to answer the stop request.
+            Try : StopListener() : Catch ex As Exception : End Try
             ListenerThread.Join()
             bRes = ListenerThread.IsAlive
             LogToFile("STOPPED...", "dbIPFilterlogs")
@@ -333,6 +334,9 @@ Public Class Form1
             Loop
 
         Catch exc As System.Net.HttpListenerException
+            ListenerProblemNotification(exc.ToString())
+        Catch exc As System.Net.Sockets.SocketException
+            ' Mono reports a port already in use this way.
             ListenerProblemNotification(exc.ToString())
 
         Finally

@@ -35,6 +35,24 @@ Public Class MonitorTests
     End Function
 
     <Fact>
+    Public Sub AListenerThatCouldNotStartIsReportedAndStopsQuietly()
+        WriteSettings(3600, "", "")
+        Dim log = Path.Combine(bin, "dbIPFilterlogs.txt")
+        File.Delete(log)
+        Dim holder As New Sockets.TcpListener(IPAddress.Loopback, 8649)
+        holder.Start()
+        Using driver As New FormDriver(Function() New ZendaLin.Form1)
+            Dim deadline = Now.AddSeconds(30)
+            Do Until (File.Exists(log) AndAlso File.ReadAllText(log).Contains("Listener Could not start")) OrElse Now > deadline
+                Threading.Thread.Sleep(200)
+            Loop
+            holder.Stop()
+            driver.Click("Button1")
+            Assert.Equal("Start", driver.Read(Function(f) f.Controls.Find("Button1", True)(0).Text))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ListenerAnswersAndRemoveAllClearsTheList()
         WriteSettings(3600, "", "")
         Using driver As New FormDriver(Function() New ZendaLin.Form1)
