@@ -76,7 +76,9 @@ namespace NoDotNet
                         if ((retVal.Length >= messageLength) && checkLength)
                         {
                             checkLength = false;
-                            return retVal.Substring(0, messageLength).Split(Convert.ToChar(sep));
+                            retVal = retVal.Substring(0, messageLength);
+                            messageLength = 0;
+                            return retVal.Split(Convert.ToChar(sep));
                         }
                     }
             }
@@ -115,7 +117,9 @@ namespace NoDotNet
                 if ((retVal.Length >= messageLength) && checkLength)
                 {
                     checkLength = false;
-                    return retVal.Substring(0, messageLength).Split(Convert.ToChar(sep));
+                    retVal = retVal.Substring(0, messageLength);
+                    messageLength = 0;
+                    return retVal.Split(Convert.ToChar(sep));
                 }
             }
         }
@@ -212,7 +216,9 @@ namespace NoDotNet
                         if ((retVal.Length >= messageLength) && checkLength)
                         {
                             checkLength = false;
-                            return retVal.Substring(0, messageLength).Split(Convert.ToChar(sep));
+                            retVal = retVal.Substring(0, messageLength);
+                            messageLength = 0;
+                            return retVal.Split(Convert.ToChar(sep));
                         }
                     }
                 case NetSession.ServerTypes.OpenQm:
