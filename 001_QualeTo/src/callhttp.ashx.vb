@@ -165,8 +165,8 @@ Public Class callhttp
     Private Function fromDatabase(context As HttpContext) As Boolean
         If context.Request.IsLocal Then Return True
         Dim oConfig As New dbConfig
-        oConfig.CacheConfig()
-        For Each host As System.Xml.XmlNode In CType(context.Application("configXML"), System.Xml.XmlDocument).SelectNodes("//connectionSpec/@host")
+        oConfig.selectPath = "//connectionSpecs"
+        For Each host As System.Xml.XmlNode In oConfig.GetSection().SelectNodes("connectionSpec/@host")
             Try
                 If Array.IndexOf(System.Net.Dns.GetHostAddresses(host.Value), System.Net.IPAddress.Parse(context.Request.UserHostAddress)) >= 0 Then Return True
             Catch ex As Exception

@@ -16,14 +16,14 @@ namespace CaldeVel
 			string  stobjB = ((connDynamicArray)B).Value;
 			double objA = 0;
 			double objB = 0;
-			bool d = true, dA = true, dB = true;
+			bool dA = true, dB = true;
 			try
 			{
 				objA = double.Parse(stobjA);
 			}
 			catch(Exception)
 			{
-				d = dA = false;
+				dA = false;
 			}
 			try
 			{
@@ -31,14 +31,14 @@ namespace CaldeVel
 			}
 			catch(Exception)
 			{
-				d = dB = false;
+				dB = false;
 			}
 
 			// Numbers come before text, so every pair is ordered the same way; two texts compare
 			// as strings.
 			if (dA != dB)
 				return dA ? -1 : 1;
-			if (!d)
+			if (!dA)
 				return stobjA.CompareTo(stobjB);
 			else
 			{

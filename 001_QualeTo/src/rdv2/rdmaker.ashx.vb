@@ -487,7 +487,7 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
         vRootName = site & "/" & roots 'root will only change 
         Dim rd As String = context.Server.MapPath("" & "sites" & site)
         Dim fn As String = inSites(rd & "\" & dbFileName, context)
-        If LCase(IO.Path.GetExtension(fn)) <> ".html" And LCase(IO.Path.GetExtension(fn)) <> ".htm" Then Throw New ArgumentException("Only .html pages are saved")
+        If Array.IndexOf({".html", ".htm"}, LCase(IO.Path.GetExtension(fn))) < 0 Then Throw New ArgumentException("Only .html pages are saved")
         Dim force = ""
         Dim myp As Xml.XmlNode
         myp = oXml.SelectSingleNode("//force")
@@ -525,8 +525,8 @@ Public Class rdmaker : Implements System.Web.IHttpHandler
         Dim guid As String = ""
         Try
             ' The saved page keeps the guid of the page on disk, when both have one.
-            If IO.File.Exists(fn) AndAlso InStr(IO.File.ReadAllText(fn), "guid=") > 0 AndAlso InStr(dbHtml, "guid=") > 0 Then
-                Dim stg = IO.File.ReadAllText(fn)
+            Dim stg = If(IO.File.Exists(fn), IO.File.ReadAllText(fn), "")
+            If InStr(stg, "guid=") > 0 AndAlso InStr(dbHtml, "guid=") > 0 Then
 
 
                 Dim loc1 = InStr(stg, "guid=") + 6
