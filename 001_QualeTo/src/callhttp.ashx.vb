@@ -30,7 +30,7 @@ Public Class callhttp
         qqq(postdata, context)
         Dim wsUrl As String = ""
         Dim strMethod As String = ""
-        Dim [cbool] As String = ""
+        Dim expect100 As String = ""
 
         For Each c As String In context.Request.Headers.AllKeys
             If Not LCase(c) = "pragma" And _
@@ -82,9 +82,9 @@ Public Class callhttp
             End If
             If LCase(c) = "db100" Then
                 qqq("db100=" & context.Request.Headers.Item(c), context)
-                [cbool] = context.Request.Headers.Item(c)
-                qqq("cbool = " & CBool([cbool]), context)
-                System.Net.ServicePointManager.Expect100Continue = CBool([cbool])
+                expect100 = context.Request.Headers.Item(c)
+                qqq("expect100 = " & CBool(expect100), context)
+                System.Net.ServicePointManager.Expect100Continue = CBool(expect100)
                 webClient.Headers.Remove(c)
             End If
             If LCase(c) = "clientcert" Then 'add this to the Request direct

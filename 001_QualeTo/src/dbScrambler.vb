@@ -62,7 +62,7 @@ Public Class dbScrambler
         Try
             ' Steps four characters at a time, matching the two-digit offset plus two-digit sum
             ' written by Scramble.
-            For s = 1 To Len(scrambledText) Step 1 + 3
+            For s = 1 To Len(scrambledText) Step 4
                 ' get next two characters as the random number
                 sXorNumHex = Mid(scrambledText, s, 2)
                 ' get the next two characters as the scrambled character

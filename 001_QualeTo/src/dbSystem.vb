@@ -439,7 +439,7 @@ Partial Public Class dbSystem
         Dim oDBCookie As New DBCookie("")
         Dim sDOC As String
         Dim sEnc As String
-        Dim treck() As String
+        Dim stateParts() As String
         Dim sCKey As String
         Dim sString As String
         Dim sEncDOC As String
@@ -466,9 +466,9 @@ Partial Public Class dbSystem
 
         sCKey = GetCompHash()
         sDOC = oEnc.AES_Decrypt(sEnc, sCKey)
-        treck = Split(sDOC, "_^_")
-        sCKey = treck(0)
-        sEncDOC = treck(1)
+        stateParts = Split(sDOC, "_^_")
+        sCKey = stateParts(0)
+        sEncDOC = stateParts(1)
         sDOC = oEnc.AES_Decrypt(sEncDOC, sCKey)
 
         doc.LoadXml(sDOC)

@@ -58,9 +58,9 @@ Public Class uploadrd
             End If
             Dim ctr As New encdec
 
-            Dim tastateu As String = ctr.AES_Decrypt(xx, (New dbConfig).Setup("uploadCookieKey"))
+            Dim uploadState As String = ctr.AES_Decrypt(xx, (New dbConfig).Setup("uploadCookieKey"))
             Dim ctrlXml = New XmlDocument
-            ctrlXml.LoadXml(tastateu)
+            ctrlXml.LoadXml(uploadState)
 
             curUploadxml = ctrlXml.SelectSingleNode("//fileControl[@page='" & "dbx" & dbxpage & "' and id='" & ctrlID & "']")
             targetFolder = curUploadxml.SelectSingleNode("targetFolder").FirstChild.InnerText

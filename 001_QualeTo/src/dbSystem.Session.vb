@@ -425,11 +425,11 @@ Partial Public Class dbSystem
     End Function
 
     Private Sub Killcookie(cookieName As String)
-        Dim darget As New HttpCookie(cookieName)
-        darget.Expires = Date.Now.AddMinutes(-2400)
-        darget.HttpOnly = True
-        darget.Value = ""
-        context.Response.Cookies.Add(darget)
+        Dim expiredCookie As New HttpCookie(cookieName)
+        expiredCookie.Expires = Date.Now.AddMinutes(-2400)
+        expiredCookie.HttpOnly = True
+        expiredCookie.Value = ""
+        context.Response.Cookies.Add(expiredCookie)
     End Sub
 
     Public Function GetGUID()
