@@ -4,21 +4,21 @@ Imports System.Xml
 Module Module1
 
     Sub Main()
-        Dim PurgeConfigsDir As String = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory) & "\purgeconfig.xml"
+        Dim PurgeConfigPath As String = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory) & "\purgeconfig.xml"
         Dim doc As XmlDocument = New XmlDocument()
-        doc.Load(PurgeConfigsDir)
+        doc.Load(PurgeConfigPath)
 
         sss("STARTED:" & Now())
         Dim nodes As XmlNodeList = doc.SelectNodes("//folder")
-        Dim days As String = ""
+        Dim hoursText As String = ""
         Dim hours As Integer = 48
         For Each node As XmlNode In nodes
             If Directory.Exists(node.InnerText) Then
                 If Not node.Attributes.GetNamedItem("hours") Is Nothing Then
-                    days = node.Attributes.GetNamedItem("hours").Value
-                    If IsNumeric(days) Then
+                    hoursText = node.Attributes.GetNamedItem("hours").Value
+                    If IsNumeric(hoursText) Then
                         ' IsNumeric accepts decimals and CLng rounds them, so "2.5" becomes 2.
-                        hours = CLng(days)
+                        hours = CLng(hoursText)
 
 
                         Dim files As String() = Nothing
@@ -62,15 +62,15 @@ Module Module1
 
         ' Logging errors are swallowed so a log problem never stops the purge.
         Try
-            Dim swSwitchTime As Long
+            Dim logLength As Long
             Dim sw As StreamWriter
 
             If Not File.Exists(execPath1) Then
                 sw = File.CreateText(execPath1)
             Else
                 Dim fiTest As New IO.FileInfo(execPath1)
-                swSwitchTime = fiTest.Length
-                If swSwitchTime > 200000 Then
+                logLength = fiTest.Length
+                If logLength > 200000 Then
                     If File.Exists(execPath1OLD) Then File.Delete(execPath1OLD)
                     ' File.Move fails if the destination exists, so the old log is deleted first;
                     ' only one rolled-over log is kept.
