@@ -4,7 +4,7 @@ Imports System.Xml
 Module Module1
 
     Dim oLogs As New dbLogs
-    Private upath As Long
+    Private iLastPart As Long
     Private lastModified As DateTime
     Private elapsedSeconds As Long = 0
     Public bCompleted As Boolean = False
@@ -139,8 +139,8 @@ Module Module1
             lastModified = File.GetLastWriteTime(HTMLFilePath)
             vHTMLFilePath = Split(Replace(HTMLFilePath, "/", "\"), "\")
             TestPoint("TP101.1")
-            upath = UBound(vHTMLFilePath)
-            htmlFileName = vHTMLFilePath(upath)
+            iLastPart = UBound(vHTMLFilePath)
+            htmlFileName = vHTMLFilePath(iLastPart)
             ' Case-insensitive, so "Page.HTML" becomes "Page.pdf".
             pdfFileName = Replace(htmlFileName, ".html", ".pdf", 1, -1, vbTextCompare)
             TestPoint("TP102")

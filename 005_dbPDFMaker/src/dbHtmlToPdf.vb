@@ -33,7 +33,7 @@ Public Class dbHtmlToPdf
     Dim numberOfParts = 0
     Dim thrCount = 0
     Dim vhpages() As Object
-    Dim v
+    Dim partPdfs
 
     Dim sw As New Stopwatch()
 
@@ -59,7 +59,7 @@ Public Class dbHtmlToPdf
 
 
     ''' <summary>
-    ''' Renders one page group. e.Argument is its index into vhpages and v.
+    ''' Renders one page group. e.Argument is its index into vhpages and partPdfs.
     ''' </summary>
     Private Sub RunOneThread(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         ' Once any worker has failed, the remaining workers skip rendering.
@@ -83,8 +83,8 @@ Public Class dbHtmlToPdf
 
             Dim idata As Byte() = getDoc(x)
 
-            ' Each worker writes only its own slot of v, so the slots need no lock.
-            v(x) = idata
+            ' Each worker writes only its own slot of partPdfs, so the slots need no lock.
+            partPdfs(x) = idata
 
 
             'Return that argument as a return value
@@ -125,7 +125,7 @@ Public Class dbHtmlToPdf
                     ' Parts are appended by index, so page order follows the source no matter
                     ' which worker finished first.
                     For hpage As Integer = 0 To hMaxPage
-                        Dim idata As Byte() = v(hpage)
+                        Dim idata As Byte() = partPdfs(hpage)
                         Dim partDocument As PdfDocument = New PdfDocument()
                         partDocument.SerialNumber = "YOUR-HIQPDF-SERIAL-NUMBER"
                         partDocument = PdfDocument.FromStream(New System.IO.MemoryStream(idata))
@@ -241,7 +241,7 @@ Public Class dbHtmlToPdf
             ' the whole file is rendered as one part.
             ReDim vhpages(0)
             vhpages(0) = System.IO.File.ReadAllText(HTMLfilePath, System.Text.Encoding.UTF8)
-            ReDim v(0)
+            ReDim partPdfs(0)
         End Try
 
         Dim hMaxPage As Integer = UBound(vhpages)
@@ -387,7 +387,7 @@ Public Class dbHtmlToPdf
         Dim iPages As Double
         Dim myInnerHTML As String
 
-        Dim hbody As String
+        Dim htail As String
         Dim hhead As String
 
         myInnerHTML = System.IO.File.ReadAllText(infile, System.Text.Encoding.UTF8)
@@ -397,20 +397,20 @@ Public Class dbHtmlToPdf
 
         ift = InStr(myInnerHTML, "</body", vbTextCompare)
 
-        hbody = Mid(myInnerHTML, ift)
+        htail = Mid(myInnerHTML, ift)
 
         myInnerHTML = Replace(myInnerHTML, hhead, "")
-        myInnerHTML = Replace(myInnerHTML, hbody, "")
+        myInnerHTML = Replace(myInnerHTML, htail, "")
 
         Dim vT() As String = Split(myInnerHTML, splitBy, , vbBinaryCompare)
 
         Dim iT As Integer = UBound(vT)
 
-        Dim ii As Integer
-        ii = 8
+        Dim piecesPerGroup As Integer
+        piecesPerGroup = 8
 
         ' Rounds up: 20 pieces give 20 / 8 = 2.5, so there are 3 groups of 8, 8 and 4 pieces.
-        iPages = (iT + 1) / ii
+        iPages = (iT + 1) / piecesPerGroup
 
         If iPages = CInt(iPages) Then
             iPages = CInt(iPages)
@@ -419,7 +419,7 @@ Public Class dbHtmlToPdf
         End If
 
         ReDim vhpages(iPages - 1)
-        ReDim v(iPages - 1)
+        ReDim partPdfs(iPages - 1)
 
 
         Dim t As Long = 0
@@ -430,7 +430,7 @@ Public Class dbHtmlToPdf
             sTable.Append(vT(i))
             ' The separator is kept between pieces inside a group but dropped at group boundaries,
             ' since each group becomes its own render.
-            If t = ii - 1 Then
+            If t = piecesPerGroup - 1 Then
                 t = 0
                 vhpages(page) = sTable.ToString()
                 page = page + 1
@@ -449,7 +449,7 @@ Public Class dbHtmlToPdf
 
 
         For i = 0 To UBound(vhpages)
-            vhpages(i) = hhead & vhpages(i) & hbody
+            vhpages(i) = hhead & vhpages(i) & htail
         Next
     End Sub
 
