@@ -30,9 +30,8 @@ Public Class Form2
         If d3Pool Is Nothing Then
             d3Pool = New PickPool
             With d3Pool
-                ' A capacity of 1 matches NUMBER_CONNS; keep them in step when changing either.
-                .MinCapacity = 1
-                .MaxCapacity = 1
+                .MinCapacity = NUMBER_CONNS
+                .MaxCapacity = NUMBER_CONNS
             End With
             WriteStatus("Pool created")
             makePoolButton.Text = "Destroy Pool"
