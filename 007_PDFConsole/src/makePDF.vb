@@ -550,11 +550,11 @@ Public Class makePDF
             ' code modulo 32 as a bucket. Example: "report7.html" gives '7' = 55, and 55 mod 32 =
             ' 23. An empty name part such as ".html" makes Asc throw, so the file is not picked.
             Dim iLastChar As Integer = Asc(Strings.Right(Split(finf.Name, ".")(0), 1))
-            Dim lastBytes As Integer = iLastChar Mod 32
+            Dim bucket As Integer = iLastChar Mod 32
             ' Both mask bounds are shifted up by one, so the default "0-31" accepts buckets 1 to
             ' 32. Bucket 0 (for example a space, '@' or '`' as the last character) never passes
             ' the default mask.
-            If lastBytes >= CInt(OKRange(0) + 1) And lastBytes <= CInt(OKRange(1) + 1) Then
+            If bucket >= CInt(OKRange(0) + 1) And bucket <= CInt(OKRange(1) + 1) Then
                 Return True
             Else
                 Return False
@@ -585,7 +585,7 @@ Public Class makePDF
                 System.Threading.Thread.Sleep(1000)
             End Try
         Loop
-        Robustreadfile = isDone
+        RobustReadFile = isDone
     End Function
     ''' <summary>
     ''' File.Move fails when the destination exists, so the destination is deleted first. The result
