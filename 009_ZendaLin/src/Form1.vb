@@ -419,11 +419,11 @@ Public Class Form1
 
         Dim bFound As Boolean = False
         Dim cnt As Long = 0
-        Dim six As String
+        Dim blockResult As String
         For Each element As Microsoft.Web.Administration.ConfigurationElement In collection
             cnt = cnt + 1
             If element.Item("ipAddress") = inIP Then
-                six = "Already blocked"
+                blockResult = "Already blocked"
                 GoTo testExit
             End If
         Next
@@ -435,7 +435,7 @@ Public Class Form1
         serverManager.CommitChanges()
         Return "Blocked"
 testExit:
-        Return six
+        Return blockResult
 
     End Function
 
@@ -509,13 +509,13 @@ testExit:
     End Function
 
     Private Function isIPBlockOLD(ByVal inIP As String, ipList As List(Of String)) As Boolean
-        Dim i As String
+        Dim ipLine As String
 
-        For Each i In ipList
-            If Len(i) > 4 Then   ''removes bank lines
+        For Each ipLine In ipList
+            If Len(ipLine) > 4 Then   ''removes bank lines
                 Dim ip As String
                 Dim theDate As Date
-                Dim sList() As String = Split(i, vbTab)
+                Dim sList() As String = Split(ipLine, vbTab)
                 ip = sList(0)
                 theDate = sList(1)
 
