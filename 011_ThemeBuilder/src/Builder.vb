@@ -12,16 +12,16 @@ Public Class Builder
 
         Dim vcl As String
         Dim pcs As String
-        Dim q As Xml.XmlNodeList
+        Dim colorNodes As Xml.XmlNodeList
 
-        Dim quote As String = root & "css\template\presetThemes.xml"
-        oXml.Load(quote)
+        Dim presetThemesPath As String = root & "css\template\presetThemes.xml"
+        oXml.Load(presetThemesPath)
 
         vcl = ""
         pcs = ""
-        q = theme.SelectNodes("color")
+        colorNodes = theme.SelectNodes("color")
         Dim newCssColor As Xml.XmlNode
-        For Each newCssColor In q
+        For Each newCssColor In colorNodes
             Dim newCssColorCode As String = newCssColor.Attributes.GetNamedItem("code").InnerText
             Dim newCssColorValue As String = newCssColor.Attributes.GetNamedItem("value").InnerText
             ' Each code must also exist under dbdefault, or this chain throws.
@@ -74,19 +74,19 @@ Public Class Builder
 
         Dim vc() As String = Split(vcpairs, ":")
         Dim fil2 As IO.StreamWriter
-        Dim q As String
-        Dim qq As String()
-        Dim qt As String
-        Dim qu As String
-        For Each q In vc
+        Dim pair As String
+        Dim pairParts As String()
+        Dim oldColor As String
+        Dim newColor As String
+        For Each pair In vc
             ' Skips the empty entry that an empty pair list gives.
-            If Len(q) > 1 Then
-                qq = Split(q, ".")
-                qt = qq(0)
-                qu = qq(1)
+            If Len(pair) > 1 Then
+                pairParts = Split(pair, ".")
+                oldColor = pairParts(0)
+                newColor = pairParts(1)
                 ' Plain text replace over the whole stylesheet, in pair order, so a new value
                 ' written earlier can be replaced again by a later pair.
-                cssfil = Replace(cssfil, qt, qu)
+                cssfil = Replace(cssfil, oldColor, newColor)
             End If
         Next
 
@@ -155,7 +155,7 @@ Public Class Builder
     End Sub
 
     Public Function getColorMap(ByVal fil As String, ByVal baseCol As Color) As Dictionary(Of Color, Color)
-        Dim q As New Dictionary(Of Color, Color)
+        Dim colorMap As New Dictionary(Of Color, Color)
         Dim bm As Bitmap
         Dim col0, col1 As Color
         Dim x As Integer
@@ -182,7 +182,7 @@ Public Class Builder
                 col1 = Color.FromArgb(255, 5 * Int(col0.R / 5), 5 * Int(col0.R / 5), 5 * Int(col0.R / 5))
 
 
-                If Not (q.ContainsKey(col1)) Then
+                If Not (colorMap.ContainsKey(col1)) Then
                     xc = xc + 1
 
                     ' Linear map from grey level to colour: 85 gives the base colour and 255 stays
@@ -211,7 +211,7 @@ Public Class Builder
 
 
                     col2 = Color.FromArgb(255, r0, g0, b0)
-                    q.Add(col1, col2)
+                    colorMap.Add(col1, col2)
                 End If
 
             Next
@@ -220,7 +220,7 @@ Public Class Builder
 
         Next
         bm.Dispose()
-        Return q
+        Return colorMap
 
     End Function
 
