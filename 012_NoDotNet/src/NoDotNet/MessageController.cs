@@ -169,7 +169,7 @@ namespace NoDotNet
                         int len = session.Client.Receive(recvdata);
                         if (len < 1)
                         {
-                                bool bR = false;
+                                bool reconnected = false;
                                 while (NetSession.clusterPointer < NetSession.ipClusters.Count - 1)
                                 {
                                     NetSession.clusterPointer++;
@@ -179,7 +179,7 @@ namespace NoDotNet
                                             session = new TcpClient();
                                             session.Connect(ipCluster, 9003);
                                         session.Client.Send(data);
-                                        bR = true;
+                                        reconnected = true;
                                         break;
                                         }
                                         catch (Exception ex1)
@@ -189,7 +189,7 @@ namespace NoDotNet
                                     
                                     
                                 }
-                            if (bR)
+                            if (reconnected)
                             {
                                 retVal = "";
                                 checkLength = false;
