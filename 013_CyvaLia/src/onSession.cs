@@ -232,8 +232,7 @@ namespace CyvaLia
             }
             else
             {
-                Boolean bNoConnection = this.noSession.IsActive;
-                return bNoConnection;
+                return this.noSession.IsActive;
             }
         }
 
