@@ -271,7 +271,7 @@ namespace CaldeVel
 		private connItem getDiccionario(string viejo)
 		{
 			connItem nuevoDiccionario;
-			string K_EY2;
+			string handleDict;
 			long i,f;
 			string CD;
 			string Resultado;
@@ -285,9 +285,9 @@ namespace CaldeVel
 			// The handle kept for it is the first RM field of the open reply.
 			CD = Func.field(nombre,",",1);
 			
-			K_EY2 = FuncFiles.OpenFile("DICT " + CD);
+			handleDict = FuncFiles.OpenFile("DICT " + CD);
 			
-			K_EY2 = Func.field(K_EY2,connConstants.RM,1);
+			handleDict = Func.field(handleDict,connConstants.RM,1);
 			Resultado = "";
 			
 			try
@@ -309,9 +309,9 @@ namespace CaldeVel
 			}
 			
 			m_Result = Resultado;
-			m_HandleDict =  K_EY2;
+			m_HandleDict =  handleDict;
 			nuevoDiccionario = new connItem(Resultado);
-			nuevoDiccionario.setHandleDict(K_EY2);
+			nuevoDiccionario.setHandleDict(handleDict);
 			nuevoDiccionario.setTable(this);
 			nuevoDiccionario.setFileManager(FuncFiles);
 			
