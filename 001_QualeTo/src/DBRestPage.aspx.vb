@@ -6,22 +6,22 @@ Public Class DBRestPage
 
 	Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 		Dim stMode As String
-		Dim body As Object = Nothing
+		Dim targetUrl As Object = Nothing
 		stMode = Request.QueryString.Item("mode")
 
 		' The mode string is converted to a number for this comparison. Only a mode equal to 1
 		' targets the echo service; an absent mode goes to the relay handler.
 		If stMode = 1 Then
-			body = "http://httpbin.org/post"
+			targetUrl = "http://httpbin.org/post"
 		Else
 			' Cuts the URL at its last slash, so the handler is looked up in the same folder as
 			' this page.
-			body = Request.Url.ToString.Substring(0, Request.Url.ToString.LastIndexOf("/")) + "/dbresthandler.ashx"
+			targetUrl = Request.Url.ToString.Substring(0, Request.Url.ToString.LastIndexOf("/")) + "/dbresthandler.ashx"
 		End If
 
 
 		Dim restXML, restResponse As String
-		restXML = "<rest txid=""ABCDE01234567891234"" debug= ""false"" timeoutsec=""5""><targeturl><![CDATA[" & body & "]]></targeturl><targetmethod>POST</targetmethod><data>" & convertTobase64("DBRest Testing...") & "</data><filepath><![CDATA[uploads/8PKA_biometrikfoto.pdf]]></filepath><header><![CDATA[content-type:text/xml]]></header><header><![CDATA[cache-control:no-cache]]></header><login><![CDATA[sampleuser]]></login><password><![CDATA[YOUR_PASSWORD]]></password></rest>"
+		restXML = "<rest txid=""ABCDE01234567891234"" debug= ""false"" timeoutsec=""5""><targeturl><![CDATA[" & targetUrl & "]]></targeturl><targetmethod>POST</targetmethod><data>" & convertTobase64("DBRest Testing...") & "</data><filepath><![CDATA[uploads/8PKA_biometrikfoto.pdf]]></filepath><header><![CDATA[content-type:text/xml]]></header><header><![CDATA[cache-control:no-cache]]></header><login><![CDATA[sampleuser]]></login><password><![CDATA[YOUR_PASSWORD]]></password></rest>"
 		Dim oDBRest As New DBRest
 		restResponse = oDBRest.GetRest(restXML)
         Response.Headers.Add("content-type", "xml/text;charset=UTF-8")

@@ -21,14 +21,14 @@ Public Class dbPDF
         sAppPath = "file://" & Left(sAppPath, p1 - 1)
 
         Dim p2 As Integer = InStr(fullyQualifiedUrl, "/uploads")
-        Dim q1 As String = Left(fullyQualifiedUrl, p2 - 1)
+        Dim sSiteUrl As String = Left(fullyQualifiedUrl, p2 - 1)
 
         Dim oFile As New DBFile
         oFile.filePath = HttpContext.Current.Server.MapPath(HTML_FILE_URL)
         oFile.ReadFromFile()
 
         outHTML = oFile.fileContent
-        outHTML = Replace(outHTML, q1, sAppPath, , , CompareMethod.Text)
+        outHTML = Replace(outHTML, sSiteUrl, sAppPath, , , CompareMethod.Text)
 
         Return outHTML
 
@@ -38,7 +38,7 @@ Public Class dbPDF
 
 
         Dim imageChain As Integer
-        Dim iPageCount As Integer
+        Dim iPagesID As Integer
 
         XSettings.InstallRedistributionLicense("ABCPDF_LICENSE_KEY_PLACEHOLDER")
 
@@ -118,14 +118,12 @@ Public Class dbPDF
 
             Next
 
-            pageRotateAngle = pageRotateAngle
-
             If Not pageRotateAngle = "0" Then
 
-                iPageCount = .GetInfo(.Root, "Pages")
+                iPagesID = .GetInfo(.Root, "Pages")
 
                 ' set all pages to rotatePPageAngle
-                .SetInfo(iPageCount, "/Rotate", pageRotateAngle)
+                .SetInfo(iPagesID, "/Rotate", pageRotateAngle)
 
             End If
 

@@ -71,13 +71,13 @@ Public Class enc
 
             ' Stripping hyphens leaves 32 hex characters, e.g. "db.config_" plus 32 hex digits, so
             ' repeated runs never reuse a backup name.
-            Dim myUpToNow As Guid = Guid.NewGuid()
-            Dim someDate As String = myUpToNow.ToString()
+            Dim backupGuid As Guid = Guid.NewGuid()
+            Dim sBackupGuid As String = backupGuid.ToString()
             ' The source is renamed before the target is written. If the write fails, the content
             ' survives only under the backup name. WriteAllText overwrites any existing target.
-            IO.File.Move(configPath, configPath & "_" & Replace(someDate, "-", ""))
+            IO.File.Move(configPath, configPath & "_" & Replace(sBackupGuid, "-", ""))
             IO.File.WriteAllText(plainFilePath, sConverted)
-            messages.InnerHtml = "The existing file has been saved as:<br /><br />" & configPath & "_" & Replace(someDate, "-", "") & "<br /><br />Please move this file to a secure location manually.<br /><hr /><br />" & thisMess
+            messages.InnerHtml = "The existing file has been saved as:<br /><br />" & configPath & "_" & Replace(sBackupGuid, "-", "") & "<br /><br />Please move this file to a secure location manually.<br /><hr /><br />" & thisMess
             ' The button is hidden after converting. The next first load re-checks which file
             ' exists and picks the direction again.
             cxButton.Visible = False
